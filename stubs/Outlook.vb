@@ -50,6 +50,10 @@ Namespace Microsoft.Office.Interop.Outlook
         End Sub
 
         Public Function CreateItemFromTemplate(ByVal templatePath As String) As MailItem
+            ' As in Outlook, the object model refuses work while a modal dialog is open.
+            If Windows.Forms.Application.OpenForms.Cast(Of Form).Any(Function(f) f.Visible AndAlso f.Modal) Then
+                Throw New System.Runtime.InteropServices.COMException("A dialog box is open. Close it and try again.")
+            End If
             Return MailItem.FromMime(Me, MimeMessage.Load(templatePath))
         End Function
 
@@ -83,7 +87,7 @@ Namespace Microsoft.Office.Interop.Outlook
         Friend Function Contacts() As DataTable
             Dim table As New DataTable("Contacts")
             For Each column As String In {"EntryID", "FullName", "FirstName", "LastName", "JobTitle", "CompanyName", "Email1Address", "Email2Address", "Email3Address", "Members"}
-                table.Columns.Add(column)
+                table.Columns.Add(column).DefaultValue = ""
             Next
             If File.Exists(Folder & "Contacts.csv") Then
                 Using reader As New FileIO.TextFieldParser(Folder & "Contacts.csv")

@@ -51,7 +51,7 @@ Public Class Harness
 
     Private Sub m_answerTimer_Tick(sender As Object, e As EventArgs) Handles m_answerTimer.Tick
         For Each form As Form In System.Windows.Forms.Application.OpenForms.Cast(Of Form).ToArray()
-            If Not form.Visible Then Continue For
+            If Not form.Visible OrElse form.Tag IsNot Nothing Then Continue For
             Dim wanted As String = Nothing
             If m_answers.TryGetValue(form.Text, wanted) Then
                 m_answers.Remove(form.Text)
@@ -122,8 +122,8 @@ Public Class Harness
         Return scheduledEmails
     End Function
 
-    Public Function Sent() As MimeKit.MimeMessage()
-        Return Directory.GetFiles(Folder & "Sent Items", "*.eml").OrderBy(Function(f) f).Select(Function(f) MimeKit.MimeMessage.Load(f)).ToArray()
+    Public Function Sent(Optional ByVal mailFolder As String = "Sent Items") As MimeKit.MimeMessage()
+        Return Directory.GetFiles(Folder & mailFolder, "*.eml").OrderBy(Function(f) f).Select(Function(f) MimeKit.MimeMessage.Load(f)).ToArray()
     End Function
 
     Public Function Log() As String
@@ -137,5 +137,6 @@ Public Class Harness
         If AddIn IsNot Nothing Then AddIn.YSShutdown()
         RecurringEmailPro.ThreadWork.m_state = Nothing
         m_answerTimer.Dispose()
+        Directory.Delete(Folder, True)
     End Sub
 End Class

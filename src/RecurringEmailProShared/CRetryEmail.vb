@@ -93,10 +93,12 @@ Error_Handler:
                 ' Clearing the email lets ScheduledEmail be set again without the overwrite
                 ' warning.
                 m_scheduledEmail = Nothing
+                m_retryTimer.StopTimer()
             End If
         Else
             ' On success the email stays set, and only its send date and cancel flag are stored.
             Call SaveScheduledEmails(m_scheduledEmail)
+            m_retryTimer.StopTimer()
         End If
         Exit Sub
 

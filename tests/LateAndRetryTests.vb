@@ -1,0 +1,93 @@
+Imports RecurringEmailPro.RecurringEmailProShared
+
+Public Class LateAndRetryTests
+    Const PromptTitle As String = "Schedule Recurring Email Pro"
+
+    <Fact>
+    Public Sub LateEmailIsCancelledWhenThePromptSaysNo()
+        Using h As New Harness
+            h.Schedule(h.Email(h.Template("Late", "ann@example.com", "Hi"), -60))
+            h.Answer(PromptTitle, "No")
+            h.Tick()
+            Assert.Empty(h.Sent())
+            Assert.Equal({PromptTitle}, h.Boxes)
+            Dim saved = h.Reload().Item(0)
+            Assert.True(saved.CancelledLastSend)
+            Assert.NotEqual("", saved.LastSentDate)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ApplyToAllAnswersEveryLateEmailOfTheTick()
+        Using h As New Harness
+            h.Schedule(h.Email(h.Template("One", "ann@example.com", "1"), -60), h.Email(h.Template("Two", "bob@example.com", "2"), -30))
+            h.Answer(PromptTitle, "Yes, apply to all")
+            h.Tick()
+            Assert.Equal(2, h.Sent().Length)
+            Assert.Equal({PromptTitle}, h.Boxes)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WithoutPromptTheLateEmailSettingDecides()
+        Using h As New Harness
+            h.Setting("DoNotPrompt", "True")
+            h.Setting("LateEmailSendOptions", "Never")
+            h.Schedule(h.Email(h.Template("Never", "ann@example.com", "Hi"), -60))
+            h.Tick()
+            Assert.Empty(h.Sent())
+            Assert.True(h.Reload().Item(0).CancelledLastSend)
+            h.Setting("LateEmailSendOptions", "Always")
+            h.Schedule(h.Email(h.Template("Always", "ann@example.com", "Hi"), -60))
+            h.Tick()
+            Assert.Equal("Always", h.Sent().Single().Subject)
+            Assert.Empty(h.Boxes)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FirstSendBeyondTheWindowWaits()
+        Using h As New Harness
+            h.Schedule(h.Email(h.Template("Later", "ann@example.com", "Hi"), 30))
+            h.Tick()
+            Assert.Empty(h.Sent())
+            Assert.Equal("", h.Reload().Item(0).LastSentDate)
+        End Using
+    End Sub
+
+    <Theory>
+    <InlineData("Yes", 1)>
+    <InlineData("No", 0)>
+    Public Sub DisplayBeforeSendingAsksSend(ByVal answer As String, ByVal sentCount As Integer)
+        Using h As New Harness
+            Dim scheduled = h.Email(h.Template("Shown", "ann@example.com", "Look"))
+            scheduled.DisplayBeforeSending = True
+            h.Schedule(scheduled)
+            h.Answer("Send?", answer)
+            h.Tick()
+            Assert.Equal(sentCount, h.Sent("Outbox").Length)
+            Assert.Contains("Send?", h.Boxes)
+            Assert.Null(h.OlApp.ActiveInspector())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FailedSendWhileADialogIsOpenIsRetriedOnce()
+        Using h As New Harness
+            h.Setting("RetryWaitTime", "300")
+            h.Schedule(h.Email(h.Template("Retry", "ann@example.com", "Again")))
+            Using busy As New Form With {.Tag = "busy"}
+                AddHandler busy.Shown, Sub()
+                                           h.Tick()
+                                           busy.Close()
+                                       End Sub
+                busy.ShowDialog()
+            End Using
+            Assert.Empty(h.Sent())
+            Assert.True(Harness.Pump(Function() h.Sent().Length = 1))
+            Harness.Pump(Function() False, 2)
+            Assert.Single(h.Sent())
+            Assert.NotEqual("", h.Reload().Item(0).LastSentDate)
+        End Using
+    End Sub
+End Class
