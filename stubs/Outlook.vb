@@ -525,6 +525,7 @@ Namespace Microsoft.Office.Interop.Outlook
             Dim message As New MimeMessage
             message.From.Add(MailboxAddress.Parse(SenderEmailAddress))
             For Each recipient As Recipient In Recipients.List
+                If Not recipient.Resolved Then recipient.Resolve()
                 Select Case recipient.Type
                     Case OlMailRecipientType.olCC : message.Cc.Add(recipient.MimeAddress())
                     Case OlMailRecipientType.olBCC : message.Bcc.Add(recipient.MimeAddress())

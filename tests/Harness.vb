@@ -137,6 +137,6 @@ Public Class Harness
         If AddIn IsNot Nothing Then AddIn.YSShutdown()
         RecurringEmailPro.ThreadWork.m_state = Nothing
         m_answerTimer.Dispose()
-        Directory.Delete(Folder, True)
+        If Environment.GetEnvironmentVariable("KEEP") Is Nothing Then Directory.Delete(Folder, True)
     End Sub
 End Class
