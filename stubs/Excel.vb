@@ -28,7 +28,9 @@ Namespace Microsoft.Office.Interop.Excel
                     Dim rows As New List(Of Object())
                     While reader.Read()
                         Dim cells(reader.FieldCount - 1) As Object
-                        reader.GetValues(cells)
+                        For column As Integer = 0 To reader.FieldCount - 1
+                            cells(column) = reader.GetValue(column)
+                        Next
                         rows.Add(cells)
                     End While
                     Return New Workbook(rows)

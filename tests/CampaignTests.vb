@@ -36,3 +36,50 @@ Public Class CampaignTests
         End Using
     End Sub
 End Class
+
+Public Class DataFileCampaignTests
+
+    Private Shared Function DataCampaign(ByVal h As Harness, ByVal dataFile As String) As CScheduledEmail
+        Dim scheduled As CScheduledEmail = h.Email(h.Template("Offer", "bob@example.com", "Hi [Substitute: Column 2, Default: ""friend""] in [Substitute: Column 3, Default: ""town""]"))
+        scheduled.SendToIndividuallyRecipients = True
+        scheduled.UseDataAddresses = True
+        scheduled.DataFilePath = dataFile
+        scheduled.SendToIndividuallyDataPath = h.Folder & "Templates" & Path.DirectorySeparatorChar & "Offer.xml"
+        Return scheduled
+    End Function
+
+    Private Shared Function Bodies(ByVal h As Harness) As Dictionary(Of String, String)
+        Return h.Sent().ToDictionary(Function(m) m.To.Mailboxes.Single().Address, Function(m) m.TextBody.Trim())
+    End Function
+
+    <Fact>
+    Public Sub CsvCampaignAddsTheDataAddressesOnceAndFillsTheColumns()
+        Using h As New Harness
+            File.WriteAllText(h.Folder & "customers.csv", "Email,Name,City" & vbLf & "ann@example.com,Annie,Oslo" & vbLf & "carl@example.com,Carl,Rome" & vbLf & "ann@example.com,Annie,Oslo" & vbLf)
+            Dim before As Integer = New ElnetoRegistration.CActivation("RecurringEmailPro", 76).IsTrialCountDone("", "", 76)
+            h.Schedule(DataCampaign(h, h.Folder & "customers.csv"))
+            h.Tick()
+            Assert.True(Harness.Pump(Function() h.Sent().Length = 3))
+            Dim sent = Bodies(h)
+            Assert.Equal("Hi Annie in Oslo", sent("ann@example.com"))
+            Assert.Equal("Hi Carl in Rome", sent("carl@example.com"))
+            Assert.Equal("Hi friend in town", sent("bob@example.com"))
+            Assert.Equal(before - 4, New ElnetoRegistration.CActivation("RecurringEmailPro", 76).IsTrialCountDone("", "", 76))
+            Assert.True(File.Exists(h.Folder & "Templates" & Path.DirectorySeparatorChar & "Offer.xml"))
+            Assert.Equal("", String.Join("|", h.Texts))
+            Assert.Empty(h.Boxes)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ExcelWorkbookFeedsTheCampaign()
+        Using h As New Harness
+            Dim scheduled = DataCampaign(h, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "Customers.xlsx"))
+            h.Schedule(scheduled)
+            h.Tick()
+            Assert.True(Harness.Pump(Function() h.Sent().Length = 3))
+            Assert.Equal("Hi Carl in Rome", Bodies(h)("carl@example.com"))
+            Assert.False(File.Exists(scheduled.DataFilePath & ".csv"))
+        End Using
+    End Sub
+End Class

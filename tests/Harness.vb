@@ -16,6 +16,8 @@ Public Class Harness
     Public ReadOnly Title As String
     ''' <summary>Titles of the boxes answered so far.</summary>
     Public ReadOnly Boxes As New List(Of String)
+    ''' <summary>Texts of the message boxes answered so far.</summary>
+    Public ReadOnly Texts As New List(Of String)
     Private ReadOnly m_answers As New Dictionary(Of String, String)
     Private WithEvents m_answerTimer As New System.Windows.Forms.Timer With {.Interval = 50}
 
@@ -61,6 +63,8 @@ Public Class Harness
                 Continue For
             End If
             Boxes.Add(form.Text)
+            Dim text = form.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
+            If text IsNot Nothing Then Texts.Add(CStr(text.GetValue(form)))
             Dim buttons = Descendants(form).OfType(Of Button)().ToList()
             Dim choice = buttons.FirstOrDefault(Function(b) b.Text.Replace("&", "") = wanted)
             If choice Is Nothing AndAlso wanted <> "" Then
