@@ -83,3 +83,94 @@ Public Class DataFileCampaignTests
         End Using
     End Sub
 End Class
+
+Public Class CampaignControlTests
+    Const ProgressTitle As String = "Sending..."
+
+    Private Shared Function Start(ByVal h As Harness, Optional ByVal secondsBetween As Integer = 0) As CScheduledEmail
+        Dim scheduled As CScheduledEmail = h.Email(h.Template("Control", "ann@example.com, bob@example.com, zed@example.com", "Hello [Substitute: First Name, Default: ""there""]"))
+        scheduled.SendToIndividuallyRecipients = True
+        scheduled.DataFilePath = h.Folder & "none.csv"
+        scheduled.SendToIndividuallyDataDateTime = Date.Now
+        scheduled.PerformSendReceiveEveryNMessagesDelay = secondsBetween
+        h.Schedule(scheduled)
+        Return scheduled
+    End Function
+
+    Private Shared Function ProgressWindow() As Form
+        Return System.Windows.Forms.Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Name = "frmBackgroundProgress" AndAlso f.Visible)
+    End Function
+
+    <Theory>
+    <InlineData("Yes", 3)>
+    <InlineData("No", 0)>
+    Public Sub FirstMessagePreviewStartsOrCancelsTheCampaign(ByVal answer As String, ByVal sentCount As Integer)
+        Using h As New Harness
+            Start(h)
+            Dim emails = h.Reload()
+            emails.Item(0).DisplayBeforeSending = True
+            emails.Item(0).BCCWanted = True
+            emails.Item(0).BCCRecipient = "boss@example.com"
+            emails.Save()
+            h.Answer("Start Sending?", answer)
+            h.Tick()
+            Harness.Pump(Function() h.Sent().Length = sentCount AndAlso ProgressWindow() Is Nothing)
+            Assert.Equal(sentCount, h.Sent().Length)
+            Assert.Contains("Successfully added boss@example.com as a recipient", h.Log())
+            Assert.Equal(sentCount = 0, h.Reload().Item(0).CancelledLastSend)
+            Assert.Null(h.OlApp.ActiveInspector())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PauseThenResumeFinishesTheCampaign()
+        Using h As New Harness
+            Start(h, 1)
+            h.Answer(ProgressTitle, "Pause Sending")
+            h.Tick()
+            Assert.InRange(h.Sent().Length, 0, 1)
+            Assert.Equal("Paused", GetSetting(h.Title, "RecurringEmailPro", "SendState"))
+            Assert.True(Harness.Pump(Function() ProgressWindow().Controls.Find("lblProgressValue", True).Single().Text = "Paused..."))
+            CType(ProgressWindow().Controls.Find("cmdResume", True).Single(), Button).PerformClick()
+            Assert.True(Harness.Pump(Function() h.Sent().Length = 3))
+            Harness.Pump(Function() False, 2)
+            Assert.Equal({"ann@example.com", "bob@example.com", "zed@example.com"}, h.Sent().Select(Function(m) m.To.Mailboxes.Single().Address).OrderBy(Function(a) a))
+            Assert.Equal("Completed", GetSetting(h.Title, "RecurringEmailPro", "SendState"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CancelStopsTheCampaign()
+        Using h As New Harness
+            Start(h, 1)
+            h.Answer(ProgressTitle, "Cancel Sending")
+            h.Tick()
+            Harness.Pump(Function() False, 3)
+            Assert.InRange(h.Sent().Length, 0, 1)
+            Assert.Equal("Cancelled", GetSetting(h.Title, "RecurringEmailPro", "SendState"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub HostMessagesShowSuspendResumeAndHalt()
+        Using h As New Harness
+            Start(h, 1)
+            h.Answer(ProgressTitle, "Pause Sending")
+            h.Tick()
+            ProgressWindow().Close()
+            h.AddIn.YSSendMessage("2")
+            Assert.Equal("Suspended", GetSetting(h.Title, "RecurringEmailPro", "SendState"))
+            h.AddIn.YSSendMessage("1")
+            Assert.NotNull(ProgressWindow())
+            h.AddIn.YSSendMessage("3")
+            Assert.True(Harness.Pump(Function() h.Sent().Length = 3))
+            Harness.Pump(Function() False, 2)
+            Assert.Equal({"ann@example.com", "bob@example.com", "zed@example.com"}, h.Sent().Select(Function(m) m.To.Mailboxes.Single().Address).OrderBy(Function(a) a))
+            h.AddIn.YSSendMessage("4")
+            Assert.Equal("Cancelled", GetSetting(h.Title, "RecurringEmailPro", "SendState"))
+            h.AddIn.YSSendMessage("pause")
+            Harness.Pump(Function() h.Boxes.Contains("RecurringEmailPro.SendMessage"), 2)
+            Assert.Contains("RecurringEmailPro.SendMessage", h.Boxes)
+        End Using
+    End Sub
+End Class
