@@ -101,3 +101,18 @@ Public Class RecipientDetailsTests
         End Using
     End Sub
 End Class
+
+Public Class DisplayEmailFormTests
+
+    <Fact>
+    Public Sub DisplayEmailFormOpensWithTheModuleStrings()
+        Using h As New Harness(False)
+            Using form As New RecurringEmailPro.frmDisplayEmail
+                form.Show()
+                Assert.Equal("Start Sending?", form.Text)
+                Assert.Equal("&No", form.cmdNo.Text)
+                Assert.NotNull(form.Icon)
+            End Using
+        End Using
+    End Sub
+End Class

@@ -90,4 +90,25 @@ Public Class LateAndRetryTests
             Assert.NotEqual("", h.Reload().Item(0).LastSentDate)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub RetryGivesUpAfterFourFailuresAndSavesTheCancel()
+        Using h As New Harness
+            h.Setting("RetryWaitTime", "200")
+            h.Schedule(h.Email(h.Template("GiveUp", "ann@example.com", "Again")))
+            Using busy As New Form With {.Tag = "busy"}
+                AddHandler busy.Shown, Sub()
+                                           h.Tick()
+                                           Harness.Pump(Function() h.Reload().Item(0).CancelledLastSend)
+                                           busy.Close()
+                                       End Sub
+                busy.ShowDialog()
+            End Using
+            Assert.True(h.Reload().Item(0).CancelledLastSend)
+            Assert.Contains("Schedule Recurring Email Error", h.Boxes)
+            Harness.Pump(Function() False, 1)
+            Assert.Empty(h.Sent("Outbox"))
+            Assert.Empty(h.Sent())
+        End Using
+    End Sub
 End Class
