@@ -10,10 +10,6 @@ Public Class CampaignTests
         Return scheduled
     End Function
 
-    Private Shared Function Bodies(ByVal h As Harness) As Dictionary(Of String, String)
-        Return h.Sent().ToDictionary(Function(m) m.To.Mailboxes.Single().Address, Function(m) m.TextBody.Trim())
-    End Function
-
     <Fact>
     Public Sub CampaignFromTheTemplateRecipientsSendsOneMessageEachWithContactFields()
         Using h As New Harness
@@ -24,7 +20,7 @@ Public Class CampaignTests
             h.Schedule(scheduled)
             h.Tick()
             Assert.True(Harness.Pump(Function() h.Sent().Length = 3))
-            Dim sent = Bodies(h)
+            Dim sent = h.Bodies()
             Assert.Equal("Dear Ann of Acme Ltd", sent("ann@example.com"))
             Assert.Equal("Dear Bob of Widgets Inc", sent("bob@example.com"))
             Assert.Equal("Dear Customer of your company", sent("zed@example.com"))
@@ -48,10 +44,6 @@ Public Class DataFileCampaignTests
         Return scheduled
     End Function
 
-    Private Shared Function Bodies(ByVal h As Harness) As Dictionary(Of String, String)
-        Return h.Sent().ToDictionary(Function(m) m.To.Mailboxes.Single().Address, Function(m) m.TextBody.Trim())
-    End Function
-
     <Fact>
     Public Sub CsvCampaignAddsTheDataAddressesOnceAndFillsTheColumns()
         Using h As New Harness
@@ -60,7 +52,7 @@ Public Class DataFileCampaignTests
             h.Schedule(DataCampaign(h, h.Folder & "customers.csv"))
             h.Tick()
             Assert.True(Harness.Pump(Function() h.Sent().Length = 3))
-            Dim sent = Bodies(h)
+            Dim sent = h.Bodies()
             Assert.Equal("Hi Annie in Oslo", sent("ann@example.com"))
             Assert.Equal("Hi Carl in Rome", sent("carl@example.com"))
             Assert.Equal("Hi friend in town", sent("bob@example.com"))
@@ -78,7 +70,7 @@ Public Class DataFileCampaignTests
             h.Schedule(scheduled)
             h.Tick()
             Assert.True(Harness.Pump(Function() h.Sent().Length = 3))
-            Assert.Equal("Hi Carl in Rome", Bodies(h)("carl@example.com"))
+            Assert.Equal("Hi Carl in Rome", h.Bodies()("carl@example.com"))
             Assert.False(File.Exists(scheduled.DataFilePath & ".csv"))
         End Using
     End Sub

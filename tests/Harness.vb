@@ -130,17 +130,25 @@ Public Class Harness
         Return Directory.GetFiles(Folder & mailFolder, "*.eml").OrderBy(Function(f) f).Select(Function(f) MimeKit.MimeMessage.Load(f)).ToArray()
     End Function
 
+    ''' <summary>The text of each sent message by its recipient.</summary>
+    Public Function Bodies() As Dictionary(Of String, String)
+        Return Sent().ToDictionary(Function(m) m.To.Mailboxes.Single().Address, Function(m) m.TextBody.Trim())
+    End Function
+
     Public Function Log() As String
         Return File.ReadAllText(Folder & "ElnetoSoftware.log")
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        ' A campaign's worker reports its end to the window; that report is let in before the windows go.
+        Dim worker As ComponentModel.BackgroundWorker = RecurringEmailPro.ThreadWork.m_backgroundProcessCopy
+        Pump(Function() worker Is Nothing OrElse Not worker.IsBusy)
         For Each form As Form In System.Windows.Forms.Application.OpenForms.Cast(Of Form).ToArray()
             form.Dispose()
         Next
         If AddIn IsNot Nothing Then AddIn.YSShutdown()
         RecurringEmailPro.ThreadWork.m_state = Nothing
         m_answerTimer.Dispose()
-        If Environment.GetEnvironmentVariable("KEEP") Is Nothing Then Directory.Delete(Folder, True)
+        Directory.Delete(Folder, True)
     End Sub
 End Class
