@@ -35,8 +35,10 @@ End Class
 
 Public Class DataFileCampaignTests
 
-    Private Shared Function DataCampaign(ByVal h As Harness, ByVal dataFile As String) As CScheduledEmail
-        Dim scheduled As CScheduledEmail = h.Email(h.Template("Offer", "bob@example.com", "Hi [Substitute: Column 2, Default: ""friend""] in [Substitute: Column 3, Default: ""town""]"))
+    Private Shared Function DataCampaign(ByVal h As Harness, ByVal dataFile As String, Optional ByVal html As Boolean = False) As CScheduledEmail
+        Dim body As String = "Hi [Substitute: Column 2, Default: ""friend""] in [Substitute: Column 3, Default: ""town""]"
+        If html Then body = "<p>" & body.Replace("""", "&quot;") & "</p>"
+        Dim scheduled As CScheduledEmail = h.Email(h.Template("Offer", "bob@example.com", body, If(html, "text/html", "text/plain")))
         scheduled.SendToIndividuallyRecipients = True
         scheduled.UseDataAddresses = True
         scheduled.DataFilePath = dataFile
@@ -64,13 +66,14 @@ Public Class DataFileCampaignTests
     End Sub
 
     <Fact>
-    Public Sub ExcelWorkbookFeedsTheCampaign()
+    Public Sub ExcelWorkbookFeedsAnHtmlCampaign()
         Using h As New Harness
-            Dim scheduled = DataCampaign(h, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "Customers.xlsx"))
+            Dim scheduled = DataCampaign(h, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "Customers.xlsx"), True)
             h.Schedule(scheduled)
             h.Tick()
             Assert.True(Harness.Pump(Function() h.Sent().Length = 3))
             Assert.Equal("Hi Carl in Rome", h.Bodies()("carl@example.com"))
+            Assert.Contains("<p>Hi Carl in Rome</p>", h.Sent().Single(Function(m) m.To.ToString().Contains("carl")).HtmlBody)
             Assert.False(File.Exists(scheduled.DataFilePath & ".csv"))
         End Using
     End Sub
