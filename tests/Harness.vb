@@ -89,6 +89,17 @@ Public Class Harness
         Return condition()
     End Function
 
+    ''' <summary>Runs the action while a modal window of the test is open, as when Outlook shows a dialog.</summary>
+    Public Shared Sub WhileADialogIsOpen(ByVal action As Action)
+        Using busy As New Form With {.Tag = "busy"}
+            AddHandler busy.Shown, Sub()
+                                       action()
+                                       busy.Close()
+                                   End Sub
+            busy.ShowDialog()
+        End Using
+    End Sub
+
     ''' <summary>Runs the scheduler's timer tick.</summary>
     Public Sub Tick()
         AddIn.GetType().GetMethod("m_timer_Tick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(AddIn, Nothing)

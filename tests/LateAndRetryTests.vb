@@ -76,13 +76,7 @@ Public Class LateAndRetryTests
         Using h As New Harness
             h.Setting("RetryWaitTime", "300")
             h.Schedule(h.Email(h.Template("Retry", "ann@example.com", "Again")))
-            Using busy As New Form With {.Tag = "busy"}
-                AddHandler busy.Shown, Sub()
-                                           h.Tick()
-                                           busy.Close()
-                                       End Sub
-                busy.ShowDialog()
-            End Using
+            Harness.WhileADialogIsOpen(Sub() h.Tick())
             Assert.Empty(h.Sent())
             Assert.True(Harness.Pump(Function() h.Sent().Length = 1))
             Harness.Pump(Function() False, 2)
@@ -96,14 +90,10 @@ Public Class LateAndRetryTests
         Using h As New Harness
             h.Setting("RetryWaitTime", "200")
             h.Schedule(h.Email(h.Template("GiveUp", "ann@example.com", "Again")))
-            Using busy As New Form With {.Tag = "busy"}
-                AddHandler busy.Shown, Sub()
+            Harness.WhileADialogIsOpen(Sub()
                                            h.Tick()
                                            Harness.Pump(Function() h.Reload().Item(0).CancelledLastSend)
-                                           busy.Close()
-                                       End Sub
-                busy.ShowDialog()
-            End Using
+                                       End Sub)
             Assert.True(h.Reload().Item(0).CancelledLastSend)
             Assert.Contains("Schedule Recurring Email Error", h.Boxes)
             Harness.Pump(Function() False, 1)
