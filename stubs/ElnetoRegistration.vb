@@ -32,8 +32,9 @@ Namespace ElnetoRegistration
         End Function
 
         Public Sub IncrementTrialCount(ByVal friendlyName As String, ByVal section As String, ByVal addInId As Integer)
-            If TrialCount() >= TrialSize Then Throw New CTrialException()
-            SaveSetting("ElnetoSoftware", "Registration", m_section & "TrialCount", CStr(TrialCount() + 1))
+            Dim count As Integer = TrialCount()
+            If count >= TrialSize Then Throw New CTrialException()
+            SaveSetting("ElnetoSoftware", "Registration", m_section & "TrialCount", CStr(count + 1))
         End Sub
     End Class
 End Namespace
