@@ -435,11 +435,11 @@ Catch_Exception:
 			If openResult = False Then
 				YSUtil_MsgBox("Error occurred.  Unable to open the scheduled emails XML file.", vbOK, "RecurringEmailPro.Timer.Tick")
 			Else
-				' Dropping the whole seconds aligns the window to the minute. For example, at
-				' 10:42:37 with a 5 minute interval, the window runs from 10:42:00 up to, but not
-				' including, 10:47:00.
+				' Dropping the seconds and their fractions aligns the window to the minute. For
+				' example, at 10:42:37.5 with a 5 minute interval, the window runs from 10:42:00 up
+				' to, but not including, 10:47:00.
 				Dim trailingTimeWindow As Date = Now()
-				trailingTimeWindow = trailingTimeWindow.AddSeconds(-trailingTimeWindow.Second)
+				trailingTimeWindow = trailingTimeWindow.AddTicks(-(trailingTimeWindow.Ticks Mod TimeSpan.TicksPerMinute))
 				Dim leadingTimeWindow As Date = trailingTimeWindow.AddMinutes(interval)
 
 				WriteToLog("Timer.Tick", "TrailingTimeWindow: " & CStr(trailingTimeWindow))
@@ -482,7 +482,7 @@ Catch_Exception:
 						ElseIf theShouldSendDate < trailingTimeWindow Or (CDate(scheduledEmail.FirstSendDate) < trailingTimeWindow And scheduledEmail.LastSentDate = "") Then
 							'  Find out if we want to send this or cancel it.
 							'internal ask module level boolean to see if we are asking right now - if so dump - don't just skip until later.
-							saveNeeded = Ask(scheduledEmail, theShouldSendDate)
+							saveNeeded = Ask(scheduledEmail, theShouldSendDate) Or saveNeeded
 						ElseIf theShouldSendDate >= trailingTimeWindow And theShouldSendDate < leadingTimeWindow Then
 
 							Dim result As Boolean

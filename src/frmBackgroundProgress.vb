@@ -44,9 +44,9 @@ Partial Public Class frmBackgroundProgress
 
 		VB.SaveSetting(m_appTitle, "RecurringEmailPro", "RecipientIndex", -1)
 
-        ' CancelAsync only raises a cancel request; sending stops when the running work checks for
-        ' it.
-        m_backgroundProcess.CancelAsync()
+        ' CancelAsync only raises a cancel request to the running worker, where there is one;
+        ' sending stops when the running work checks for it.
+        If m_backgroundProcessCopy IsNot Nothing Then m_backgroundProcessCopy.CancelAsync()
 
         cmdPause.Enabled = False
 		cmdResume.Enabled = False
@@ -83,7 +83,7 @@ ErrorHandler:
 		' Pause also saves its state before the cancel request, as Cancel does.
 		VB.SaveSetting(m_appTitle, "RecurringEmailPro", "SendState", "Paused")
 
-        m_backgroundProcess.CancelAsync()
+        m_backgroundProcessCopy.CancelAsync()
 
         lblProgressValue.Text = "Paused"
 
@@ -204,9 +204,9 @@ ErrorHandler:
 
         WriteToLog("FormLoad", "State: Sending")
 
-        ' Only a saved "Sending" state starts work on load, with a new worker that replaces any
-        ' earlier one.
-        If sendState = "Sending" Then
+        ' Only a saved "Sending" state starts work on load, and only when no worker is busy
+        ' already, so that a window shown again does not send beside it.
+        If sendState = "Sending" AndAlso (m_backgroundProcessCopy Is Nothing OrElse Not m_backgroundProcessCopy.IsBusy) Then
             WriteToLog("FormLoad", "DoWork being called")
 
             m_backgroundProcess = New System.ComponentModel.BackgroundWorker()

@@ -21,6 +21,10 @@ Namespace Microsoft.Office.Interop.Outlook
         olPromptForSave = 2
     End Enum
 
+    Public Enum OlSaveAsType
+        olTemplate = 2
+    End Enum
+
     Public Enum OlMailRecipientType
         olOriginator = 0
         olTo = 1
@@ -314,9 +318,10 @@ Namespace Microsoft.Office.Interop.Outlook
             Owner.List.Remove(Me)
         End Sub
 
-        ''' <summary>The address written into a sent message: the address, else the name.</summary>
+        ''' <summary>The address written into a sent message: the address, a contact group with its members, else the name.</summary>
         Friend Function MimeAddress() As InternetAddress
             If Address <> "" Then Return New MailboxAddress(If(Name = Address, "", Name), Address)
+            If AddressEntry IsNot Nothing AndAlso AddressEntry.Members IsNot Nothing Then Return New GroupAddress(Name, AddressEntry.Members.Select(Function(m) New MailboxAddress(m.Name, m.Address)))
             Return New GroupAddress(Name)
         End Function
     End Class
@@ -522,6 +527,17 @@ Namespace Microsoft.Office.Interop.Outlook
 
         ''' <summary>Writes the message into the Outbox as an .eml file and closes its window.</summary>
         Public Sub Send()
+            ToMime().WriteTo(m_app.Folder & "Outbox" & Path.DirectorySeparatorChar & DateTime.Now.ToString("yyyyMMddHHmmssfff") & "-" & Guid.NewGuid().ToString("N").Substring(0, 8) & ".eml")
+            If m_inspector IsNot Nothing AndAlso Not m_inspector.IsDisposed Then m_inspector.Close()
+        End Sub
+
+        ''' <summary>Writes the item as a MIME file, the form in which templates are read.</summary>
+        Public Sub SaveAs(ByVal fileName As String, ByVal type As OlSaveAsType)
+            ToMime().WriteTo(fileName)
+        End Sub
+
+        ''' <summary>The item as a MIME message, with its recipients, body and attachments.</summary>
+        Private Function ToMime() As MimeMessage
             Dim message As New MimeMessage
             message.From.Add(MailboxAddress.Parse(SenderEmailAddress))
             For Each recipient As Recipient In Recipients.List
@@ -541,9 +557,8 @@ Namespace Microsoft.Office.Interop.Outlook
                 builder.Attachments.Add(attachment.FileName, attachment.Data)
             Next
             message.Body = builder.ToMessageBody()
-            message.WriteTo(m_app.Folder & "Outbox" & Path.DirectorySeparatorChar & DateTime.Now.ToString("yyyyMMddHHmmssfff") & "-" & Guid.NewGuid().ToString("N").Substring(0, 8) & ".eml")
-            If m_inspector IsNot Nothing AndAlso Not m_inspector.IsDisposed Then m_inspector.Close()
-        End Sub
+            Return message
+        End Function
     End Class
 
     ''' <summary>The compose window: a toolbar for the add-in buttons and an editor for the body.</summary>

@@ -14,6 +14,11 @@ Public Class CampaignTests
     Public Sub CampaignFromTheTemplateRecipientsSendsOneMessageEachWithContactFields()
         Using h As New Harness
             Dim scheduled = Campaign(h, "Sales Team:;, zed@example.com", "Dear [Substitute: First Name, Default: ""Customer""] of [Substitute: Company Name, Default: ""your company""]")
+            File.WriteAllText(h.Folder & "figures.txt", "1 2 3")
+            Directory.CreateDirectory(h.Folder & "Outgoing")
+            File.WriteAllText(h.Folder & "Outgoing" & Path.DirectorySeparatorChar & "notes.txt", "notes")
+            scheduled.SendTheseFiles = New ObjectModel.Collection(Of String) From {h.Folder & "figures.txt"}
+            scheduled.SendThisFolder = h.Folder & "Outgoing"
             scheduled.BCCWanted = True
             scheduled.BCCRecipient = "boss@example.com"
             scheduled.SendUsingAccount = "sales@example.com"
@@ -26,6 +31,7 @@ Public Class CampaignTests
             Assert.Equal("Dear Customer of your company", sent("zed@example.com"))
             Assert.All(h.Sent(), Sub(m) Assert.Equal("boss@example.com", m.Bcc.Mailboxes.Single().Address))
             Assert.All(h.Sent(), Sub(m) Assert.Equal("sales@example.com", m.From.Mailboxes.Single().Address))
+            Assert.All(h.Sent(), Sub(m) Assert.Equal({"figures.txt", "notes.txt"}, m.Attachments.Select(Function(a) a.ContentDisposition.FileName).OrderBy(Function(n) n)))
             Assert.Contains("Successfully sent to bob@example.com", File.ReadAllText(h.Folder & "Campaign.txt"))
             Assert.Equal("Completed", GetSetting(h.Title, "RecurringEmailPro", "SendState"))
             Assert.Empty(h.Boxes)
@@ -158,11 +164,14 @@ Public Class CampaignControlTests
             h.AddIn.YSSendMessage("1")
             Assert.NotNull(ProgressWindow())
             h.AddIn.YSSendMessage("3")
+            ' Showing the window while it sends must not start a second worker.
+            h.AddIn.YSSendMessage("1")
             Assert.True(Harness.Pump(Function() h.Sent().Length = 3))
             Harness.Pump(Function() False, 2)
             Assert.Equal({"ann@example.com", "bob@example.com", "zed@example.com"}, h.Sent().Select(Function(m) m.To.Mailboxes.Single().Address).OrderBy(Function(a) a))
             h.AddIn.YSSendMessage("4")
             Assert.Equal("Cancelled", GetSetting(h.Title, "RecurringEmailPro", "SendState"))
+            Assert.DoesNotContain("RecurringEmailPro.cmdCancel_Click", h.Boxes)
             h.AddIn.YSSendMessage("pause")
             Harness.Pump(Function() h.Boxes.Contains("RecurringEmailPro.SendMessage"), 2)
             Assert.Contains("RecurringEmailPro.SendMessage", h.Boxes)

@@ -45,13 +45,29 @@ Public Class LateAndRetryTests
         End Using
     End Sub
 
-    <Fact>
-    Public Sub FirstSendBeyondTheWindowWaits()
+    <Theory>
+    <InlineData(30, 0)>
+    <InlineData(0, 1)>
+    Public Sub FirstSendInTheTickMinuteGoesUnpromptedAndBeyondTheWindowWaits(ByVal minutesFromNow As Integer, ByVal sentCount As Integer)
         Using h As New Harness
-            h.Schedule(h.Email(h.Template("Later", "ann@example.com", "Hi"), 30))
+            ' The minute must not turn between scheduling and the tick.
+            Harness.Pump(Function() Date.Now.Second < 55)
+            h.Schedule(h.Email(h.Template("Due", "ann@example.com", "Hi"), minutesFromNow))
             h.Tick()
-            Assert.Empty(h.Sent())
-            Assert.Equal("", h.Reload().Item(0).LastSentDate)
+            Assert.Equal(sentCount, h.Sent().Length)
+            Assert.Empty(h.Boxes)
+            Assert.Equal(sentCount = 0, h.Reload().Item(0).LastSentDate = "")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AFailedLateSendKeepsTheSaveOfAnEarlierSendOfTheTick()
+        Using h As New Harness
+            h.Schedule(h.Email(h.Template("OnTime", "ann@example.com", "Hi")), h.Email(h.Folder & "missing.oft", -60))
+            h.Answer(PromptTitle, "Yes")
+            h.Tick()
+            Assert.Equal("OnTime", h.Sent().Single().Subject)
+            Assert.NotEqual("", h.Reload().Item(0).LastSentDate)
         End Using
     End Sub
 
@@ -82,6 +98,11 @@ Public Class LateAndRetryTests
             Harness.Pump(Function() False, 2)
             Assert.Single(h.Sent())
             Assert.NotEqual("", h.Reload().Item(0).LastSentDate)
+            ' A later failed entry goes to the same retry object with no overwrite warning.
+            h.Schedule(h.Email(h.Template("Retry2", "bob@example.com", "Again")))
+            Harness.WhileADialogIsOpen(Sub() h.Tick())
+            Assert.True(Harness.Pump(Function() h.Sent().Length = 2))
+            Assert.DoesNotContain("RecurringEmailPro.SetScheduledEmail", h.Boxes)
         End Using
     End Sub
 

@@ -96,8 +96,10 @@ Error_Handler:
                 m_retryTimer.StopTimer()
             End If
         Else
-            ' On success the email stays set, and only its send date and cancel flag are stored.
+            ' On success only its send date and cancel flag are stored, and the email is cleared
+            ' as on giving up.
             Call SaveScheduledEmails(m_scheduledEmail)
+            m_scheduledEmail = Nothing
             m_retryTimer.StopTimer()
         End If
         Exit Sub

@@ -944,6 +944,10 @@ ErrorHandler:
 
         lastLineNumber = 822
 
+        ' The campaign reads the layout copy of the template, so the item is saved over it with
+        ' the attachments added above.
+        safeMailItem.SaveAs(layoutDirectory & templateFileName, Outlook.OlSaveAsType.olTemplate)
+
         Err.Clear()
 
         lastLineNumber = 824
