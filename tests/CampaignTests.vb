@@ -165,7 +165,9 @@ Public Class CampaignControlTests
             Assert.NotNull(ProgressWindow())
             h.AddIn.YSSendMessage("3")
             ' Showing the window while it sends must not start a second worker.
+            Dim worker As ComponentModel.BackgroundWorker = RecurringEmailPro.ThreadWork.m_backgroundProcessCopy
             h.AddIn.YSSendMessage("1")
+            Assert.Same(worker, RecurringEmailPro.ThreadWork.m_backgroundProcessCopy)
             Assert.True(Harness.Pump(Function() h.Sent().Length = 3))
             Harness.Pump(Function() False, 2)
             Assert.Equal({"ann@example.com", "bob@example.com", "zed@example.com"}, h.Sent().Select(Function(m) m.To.Mailboxes.Single().Address).OrderBy(Function(a) a))
