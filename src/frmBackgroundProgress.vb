@@ -22,8 +22,8 @@ Partial Public Class frmBackgroundProgress
 		ElseIf internalCommand = 3 Then 'Resume
             WriteToLog("OutlookMessage", "Resuming cmd from Outlook")
             ' Resume and halt reuse the button handlers so the saved state, label and buttons
-            ' change the same way as a user click. The form is shown first: its Load starts a
-            ' worker for a saved "Sending" state, which would run beside the resumed one.
+            ' change the same way as a user click. The form is shown first, so the resumed
+            ' campaign has its window.
             Me.Show()
             cmdResume_Click(cmdResume, New System.EventArgs())
         ElseIf internalCommand = 4 Then 'Halt
