@@ -108,17 +108,20 @@ ErrorHandler:
         WriteToLog("cmdResume_Click", "DoWork being called")
 
         ' The worker is created once and reused, and m_backgroundProcessCopy is kept pointing at
-        ' it.
-        If Me.m_backgroundProcess Is Nothing Then
-            Me.m_backgroundProcess = New System.ComponentModel.BackgroundWorker()
+        ' it, but only while the shared worker is not busy: any window then leaves it running.
+        If m_backgroundProcessCopy Is Nothing OrElse Not m_backgroundProcessCopy.IsBusy Then
+            If Me.m_backgroundProcess Is Nothing Then
+                Me.m_backgroundProcess = New System.ComponentModel.BackgroundWorker()
+                Me.m_backgroundProcess.WorkerReportsProgress = True
+                Me.m_backgroundProcess.WorkerSupportsCancellation = True
+            End If
             m_backgroundProcessCopy = Me.m_backgroundProcess
-            Me.m_backgroundProcess.WorkerReportsProgress = True
-            Me.m_backgroundProcess.WorkerSupportsCancellation = True
         End If
 
-        ' RunWorkerAsync raises an error while the worker is still busy, for example when a paused
-        ' run has not yet completed; the error handler then shows a message.
-        m_backgroundProcess.RunWorkerAsync()
+        ' RunWorkerAsync raises an error while the shared worker is still busy, for example when a
+        ' paused run has not yet completed or another window's worker still sends; the error
+        ' handler then shows a message.
+        m_backgroundProcessCopy.RunWorkerAsync()
 
         WriteToLog("cmdResume_Click", "DoWork called")
 

@@ -168,6 +168,11 @@ Public Class CampaignControlTests
             Dim worker As ComponentModel.BackgroundWorker = RecurringEmailPro.ThreadWork.m_backgroundProcessCopy
             h.AddIn.YSSendMessage("1")
             Assert.Same(worker, RecurringEmailPro.ThreadWork.m_backgroundProcessCopy)
+            ' Nor must suspend and resume: the resume shows the busy message and the worker sends on.
+            h.AddIn.YSSendMessage("2")
+            h.AddIn.YSSendMessage("3")
+            Assert.Same(worker, RecurringEmailPro.ThreadWork.m_backgroundProcessCopy)
+            Assert.Contains("RecurringEmailPro.cmdResume_Click", h.Boxes)
             Assert.True(Harness.Pump(Function() h.Sent().Length = 3))
             Harness.Pump(Function() False, 2)
             Assert.Equal({"ann@example.com", "bob@example.com", "zed@example.com"}, h.Sent().Select(Function(m) m.To.Mailboxes.Single().Address).OrderBy(Function(a) a))
