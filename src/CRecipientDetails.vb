@@ -75,7 +75,7 @@ Public Class CRecipientDetails
             m_SMTPAddress = DLMember.SMTPAddress
             m_name = DLMember.Name
         Else
-            m_SMTPAddress = DLMember.Address
+            m_SMTPAddress = DLMember.SMTPAddress
             outc = Nothing
         End If
 
@@ -216,7 +216,7 @@ L0:
                 defaultContacts = Nothing
             End If
         Else
-            Return FindContactInFolder(SMTPAddress, myRDOSession, defaultContacts)
+            Return FindContactInFolder(SMTPAddress, myRDOSession, myRDOSession.GetDefaultFolder(rdoDefaultFolders.olFolderContacts))
         End If
 
         Return (FindContact)
@@ -273,7 +273,7 @@ L0:
                 mt = outi.MAPITable
                 safeAddress = Replace(SMTPAddress, "'", "''")
                 ' A match in any of the three email slots counts.
-                tables = mt.ExecSQL("SELECT " + SortField + " FROM Folder " + "WHERE Email1Address = '" + safeAddress + "' OR Email2Address = '" + safeAddress + "' OR Email3Address = '" + safeAddress + "'")
+                tables = mt.ExecSQL("SELECT " + Fields + " FROM Folder " + "WHERE Email1Address = '" + safeAddress + "' OR Email2Address = '" + safeAddress + "' OR Email3Address = '" + safeAddress + "'")
                 If tables.RecordCount > 0 Then
                     Count = tables.RecordCount
 

@@ -138,7 +138,8 @@ Catch_Exception:
 		'  Add our button
 		GlobalShared.m_engine.YSAddButtonExplorer(Me, m_explorerButtonId, 896, m_buttonName, _
 											  False, explorer, "", "")
-		'  Create Timer
+		'  Create Timer, stopping the one of an earlier explorer
+		If Not m_timer Is Nothing Then m_timer.StopTimer()
 		m_timer = New ElnetoTimers.COutlookTimer
 		m_timer.CallerSection = "RecurringEmailPro"
 		m_timer.CallerFriendlyName = "Schedule Recurring Email Pro"
@@ -601,6 +602,8 @@ Catch_Exception:
 
 Catch_Exception:
 		YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, vbOK, "RecurringEmailPro.Timer.Tick")
+		' What this tick already sent or decided is still saved, so it is not sent again.
+		If saveNeeded = True Then scheduledEmails.Save()
 		' Restarting here means one failing email does not stop all later scheduling.
 		m_timer.StartTimer()
 	End Sub

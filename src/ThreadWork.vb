@@ -27,8 +27,8 @@ Module ThreadWork
         Dim lineNum = 2
         lineNum = 4
         Dim continueSending As Boolean
-        ' On the first call, state is built and loaded. If Load fails, m_state goes back to
-        ' Nothing, so the next call starts from scratch again.
+        ' On the first call, state is built and loaded. If Initialize or Load fails, m_state goes
+        ' back to Nothing, so the next call starts from scratch again.
         If m_state Is Nothing Then
             m_state = New CState
 
@@ -42,6 +42,9 @@ Module ThreadWork
                     continueSending = False
                     Return
                 End If
+            Else
+                m_state = Nothing
+                Return
             End If
         Else
             lineNum = 6
@@ -154,7 +157,7 @@ Module ThreadWork
                 End If
 
                 'Save the current recipient index (and the incremented one in case we suspend before we finish)
-                SaveSetting(m_appTitle, "RecurringEmailPro", "RecipientIndex", m_state.RecipientIndex + 1)
+                If continueSending Then SaveSetting(m_appTitle, "RecurringEmailPro", "RecipientIndex", m_state.RecipientIndex + 1)
 
                 WriteToLog("Timer", "Delaying " & m_state.SendMessageEveryNSeconds & " seconds")
                 If continueSending Then
@@ -362,10 +365,10 @@ ERH:
                 End If
             ElseIf m_state.emailFormat = "RTF" Then
                 Dim tmpString As String
-                tmpString = System.Text.Encoding.ASCII.GetString(CType(myMailCopy, Outlook.MailItem).RTFBody)
+                tmpString = System.Text.Encoding.GetEncoding(1252).GetString(CType(myMailCopy, Outlook.MailItem).RTFBody)
                 newBody = GlobalShared.MyReplace(tmpString, nodes, False, myMailCopy)
                 If newBody <> "" Then
-                    CType(myMailCopy, Outlook.MailItem).RTFBody = System.Text.Encoding.ASCII.GetBytes(newBody)
+                    CType(myMailCopy, Outlook.MailItem).RTFBody = System.Text.Encoding.GetEncoding(1252).GetBytes(newBody)
                 End If
             ElseIf m_state.emailFormat = "TEXT" Then
                 newBody = GlobalShared.MyReplace(CType(myMailCopy, Outlook.MailItem).Body, nodes, True, myMailCopy)
@@ -424,6 +427,7 @@ ERH:
 ERH:
         Dim msg As String = "Error occurred at line " & lineNum & ".  Reason: " & Err.Description
         YSUtil_MsgBox(msg, MsgBoxStyle.OkOnly, My.Application.Info.AssemblyName & ".SendToOneRecipient")
+        YSUtil_DestroyComObject(myMailCopy)
 
     End Function
 

@@ -265,6 +265,8 @@ ErrorHandler:
     Private Sub m_backgroundProcess_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles m_backgroundProcess.DoWork
         WriteToLog("DoWork", "DoWork being called")
         ThreadWork.DoWork()
+        ' A run that stopped on a pause or cancel request says so to the completed handler.
+        e.Cancel = CType(sender, BackgroundWorker).CancellationPending
         WriteToLog("DoWork", "DoWork called")
     End Sub
 
@@ -302,6 +304,9 @@ ErrorHandler:
 
         WriteToLog("RunWorkerCompleted", "RunWorkerCompleted event")
 
+        ' A failure of the send work is shown by the error handler, and the form stays open.
+        If Not e.Error Is Nothing Then Err.Raise(5, , e.Error.Message)
+
         If m_state.SendState = "Paused" Then
             WriteToLog("RunWorkerCompleted", "Pausing operations...")
 
@@ -316,6 +321,10 @@ ErrorHandler:
             cmdCancel.Enabled = False
             cmdPause.Enabled = False
             cmdResume.Enabled = False
+        ElseIf m_state.SendState = "Sending" AndAlso e.Cancelled Then
+            ' A resume came before the paused run stopped, so the run starts again from the
+            ' saved recipient index.
+            m_backgroundProcess.RunWorkerAsync()
         Else
             lblCampaignValue.Text = m_state.campaignName
             lblEmailingValue.Text = ""

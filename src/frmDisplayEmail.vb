@@ -63,6 +63,7 @@ Friend Class frmDisplayEmail
 
         Me.Visible = True
 
+        ShowIt = True
         Exit Function
 
 errorHandler:

@@ -397,7 +397,7 @@ Namespace Redemption
         End Sub
 
         Public Function ExecSQL(ByVal sql As String) As Object
-            Dim query As Match = Regex.Match(sql, "^\s*SELECT\s+(.+?)\s+FROM\s+\w+(?:\s+WHERE\s+(.+))?$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            Dim query As Match = Regex.Match(sql, "^\s*SELECT\s+(\w+(?:\s*,\s*\w+)*)\s+FROM\s+\w+(?:\s+WHERE\s+(.+))?$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             If Not query.Success Then Throw New ArgumentException("Unsupported SQL: " & sql)
             Return New ADODB.Recordset(m_app.Contacts().Select(query.Groups(2).Value))
         End Function

@@ -34,15 +34,38 @@ Public Class CampaignTests
             Assert.All(h.Sent(), Sub(m) Assert.Equal({"figures.txt", "notes.txt"}, m.Attachments.Select(Function(a) a.ContentDisposition.FileName).OrderBy(Function(n) n)))
             Assert.Contains("Successfully sent to bob@example.com", File.ReadAllText(h.Folder & "Campaign.txt"))
             Assert.Equal("Completed", GetSetting(h.Title, "RecurringEmailPro", "SendState"))
+            Assert.Equal("-1", GetSetting(h.Title, "RecurringEmailPro", "RecipientIndex"))
             Assert.Empty(h.Boxes)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RtfCampaignKeepsTheAccentedCharacters()
+        Using h As New Harness
+            Directory.CreateDirectory(h.Folder & "Templates")
+            Dim rtf As Byte() = Text.Encoding.GetEncoding(1252).GetBytes("{\rtf1\ansi\ansicpg1252 Caf" & ChrW(233) & " for [Substitute: First Name, Default: ""you""]}")
+            File.WriteAllText(h.Folder & "Templates" & Path.DirectorySeparatorChar & "Menu.oft", "From: me@example.com" & vbCrLf & "To: ann@example.com" & vbCrLf & "Subject: Menu" & vbCrLf &
+                              "Content-Type: application/rtf" & vbCrLf & "Content-Transfer-Encoding: base64" & vbCrLf & vbCrLf & Convert.ToBase64String(rtf) & vbCrLf)
+            Dim scheduled As CScheduledEmail = h.Email(h.Folder & "Templates" & Path.DirectorySeparatorChar & "Menu.oft")
+            scheduled.SendToIndividuallyRecipients = True
+            scheduled.DataFilePath = h.Folder & "none.csv"
+            scheduled.SendToIndividuallyDataDateTime = Date.Now
+            h.Schedule(scheduled)
+            h.Tick()
+            Assert.True(Harness.Pump(Function() h.Sent().Length = 1))
+            Dim sent As MimeKit.MimePart = h.Sent().Single().Attachments.OfType(Of MimeKit.MimePart)().Single(Function(a) a.FileName = "body.rtf")
+            Using body As New MemoryStream
+                sent.Content.DecodeTo(body)
+                Assert.Equal("{\rtf1\ansi\ansicpg1252 Caf" & ChrW(233) & " for Ann}", Text.Encoding.GetEncoding(1252).GetString(body.ToArray()))
+            End Using
         End Using
     End Sub
 End Class
 
 Public Class DataFileCampaignTests
 
-    Private Shared Function DataCampaign(ByVal h As Harness, ByVal dataFile As String, Optional ByVal html As Boolean = False) As CScheduledEmail
-        Dim body As String = "Hi [Substitute: Column 2, Default: ""friend""] in [Substitute: Column 3, Default: ""town""]"
+    Private Shared Function DataCampaign(ByVal h As Harness, ByVal dataFile As String, Optional ByVal html As Boolean = False, Optional ByVal tail As String = "") As CScheduledEmail
+        Dim body As String = "Hi [Substitute: Column 2, Default: ""friend""] in [Substitute: Column 3, Default: ""town""]" & tail
         If html Then body = "<p>" & body.Replace("""", "&quot;") & "</p>"
         Dim scheduled As CScheduledEmail = h.Email(h.Template("Offer", "bob@example.com", body, If(html, "text/html", "text/plain")))
         scheduled.SendToIndividuallyRecipients = True
@@ -55,15 +78,15 @@ Public Class DataFileCampaignTests
     <Fact>
     Public Sub CsvCampaignAddsTheDataAddressesOnceAndFillsTheColumns()
         Using h As New Harness
-            File.WriteAllText(h.Folder & "customers.csv", "Email,Name,City" & vbLf & "ann@example.com,Annie,Oslo" & vbLf & "carl@example.com,Carl,Rome" & vbLf & "ann@example.com,Annie,Oslo" & vbLf)
+            File.WriteAllText(h.Folder & "customers.csv", "Email,Name,City,R&D" & vbLf & "ann@example.com,Annie,Oslo,lab" & vbLf & "carl@example.com,Carl,Rome," & vbLf & "ann@example.com,Annie,Oslo,lab" & vbLf)
             Dim before As Integer = New ElnetoRegistration.CActivation("RecurringEmailPro", 76).IsTrialCountDone("", "", 76)
-            h.Schedule(DataCampaign(h, h.Folder & "customers.csv"))
+            h.Schedule(DataCampaign(h, h.Folder & "customers.csv", False, " ([Substitute: Column R&D, Default: ""office""])"))
             h.Tick()
             Assert.True(Harness.Pump(Function() h.Sent().Length = 3))
             Dim sent = h.Bodies()
-            Assert.Equal("Hi Annie in Oslo", sent("ann@example.com"))
-            Assert.Equal("Hi Carl in Rome", sent("carl@example.com"))
-            Assert.Equal("Hi friend in town", sent("bob@example.com"))
+            Assert.Equal("Hi Annie in Oslo (lab)", sent("ann@example.com"))
+            Assert.Equal("Hi Carl in Rome (office)", sent("carl@example.com"))
+            Assert.Equal("Hi friend in town (office)", sent("bob@example.com"))
             Assert.Equal(before - 4, New ElnetoRegistration.CActivation("RecurringEmailPro", 76).IsTrialCountDone("", "", 76))
             Assert.True(File.Exists(h.Folder & "Templates" & Path.DirectorySeparatorChar & "Offer.xml"))
             Assert.Equal("", String.Join("|", h.Texts))
@@ -112,6 +135,9 @@ Public Class CampaignControlTests
             emails.Item(0).DisplayBeforeSending = True
             emails.Item(0).BCCWanted = True
             emails.Item(0).BCCRecipient = "boss@example.com"
+            File.WriteAllText(h.Folder & "price list.txt", "prices")
+            emails.Item(0).SendTheseFiles = New ObjectModel.Collection(Of String) From {h.Folder & "price list.txt"}
+            emails.Item(0).DeleteFilesAfterSend = True
             emails.Save()
             h.Answer("Start Sending?", answer)
             h.Tick()
@@ -119,24 +145,52 @@ Public Class CampaignControlTests
             Assert.Equal(sentCount, h.Sent().Length)
             Assert.Contains("Successfully added boss@example.com as a recipient", h.Log())
             Assert.Equal(sentCount = 0, h.Reload().Item(0).CancelledLastSend)
+            Assert.Equal(sentCount = 0, File.Exists(h.Folder & "price list.txt"))
             Assert.Null(h.OlApp.ActiveInspector())
         End Using
     End Sub
 
-    <Fact>
-    Public Sub PauseThenResumeFinishesTheCampaign()
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub PauseThenResumeFinishesTheCampaign(ByVal beforeThePausedRunStops As Boolean)
         Using h As New Harness
             Start(h, 1)
             h.Answer(ProgressTitle, "Pause Sending")
-            h.Tick()
-            Assert.InRange(h.Sent().Length, 0, 1)
-            Assert.Equal("Paused", GetSetting(h.Title, "RecurringEmailPro", "SendState"))
-            Assert.True(Harness.Pump(Function() ProgressWindow().Controls.Find("lblProgressValue", True).Single().Text = "Paused..."))
-            CType(ProgressWindow().Controls.Find("cmdResume", True).Single(), Button).PerformClick()
+            ' Resume may come as soon as the pause is saved, while the run still waits between messages.
+            Using resumeTimer As New System.Windows.Forms.Timer With {.Interval = 10, .Enabled = beforeThePausedRunStops}
+                AddHandler resumeTimer.Tick, Sub()
+                                                 If GetSetting(h.Title, "RecurringEmailPro", "SendState") <> "Paused" Then Return
+                                                 resumeTimer.Stop()
+                                                 CType(ProgressWindow().Controls.Find("cmdResume", True).Single(), Button).PerformClick()
+                                             End Sub
+                h.Tick()
+            End Using
+            If Not beforeThePausedRunStops Then
+                Assert.InRange(h.Sent().Length, 0, 1)
+                Assert.Equal("Paused", GetSetting(h.Title, "RecurringEmailPro", "SendState"))
+                Assert.True(Harness.Pump(Function() ProgressWindow().Controls.Find("lblProgressValue", True).Single().Text = "Paused..."))
+                CType(ProgressWindow().Controls.Find("cmdResume", True).Single(), Button).PerformClick()
+            End If
             Assert.True(Harness.Pump(Function() h.Sent().Length = 3))
             Harness.Pump(Function() False, 2)
             Assert.Equal({"ann@example.com", "bob@example.com", "zed@example.com"}, h.Sent().Select(Function(m) m.To.Mailboxes.Single().Address).OrderBy(Function(a) a))
             Assert.Equal("Completed", GetSetting(h.Title, "RecurringEmailPro", "SendState"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CancelInAWindowShownForAPausedCampaign()
+        Using h As New Harness
+            Start(h, 1)
+            h.Answer(ProgressTitle, "Pause Sending")
+            h.Tick()
+            ProgressWindow().Close()
+            h.AddIn.YSSendMessage("1")
+            CType(ProgressWindow().Controls.Find("cmdCancel", True).Single(), Button).PerformClick()
+            Assert.Equal("Cancelled", GetSetting(h.Title, "RecurringEmailPro", "SendState"))
+            Assert.DoesNotContain("RecurringEmailPro.cmdCancel_Click", h.Boxes)
+            Assert.False(ProgressWindow().Controls.Find("cmdResume", True).Single().Enabled)
         End Using
     End Sub
 

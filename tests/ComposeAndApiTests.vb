@@ -43,7 +43,7 @@ Public Class ScheduleFileTests
                 Directory.CreateDirectory(folder)
                 File.WriteAllText(folder & name & ".oft", "")
                 emails.Add(New CScheduledEmail With {.ID = 7, .TemplateFilePath = folder & name & ".oft", .FirstSendDate = "", .LastSentDate = "", .SeriesInfo = "Every 1 Day from 2026-01-05 09:00",
-                                                     .SendTheseFiles = New ObjectModel.Collection(Of String) From {"a & b.txt", "c.txt"}, .BCCWanted = True, .BCCRecipient = "boss@example.com"})
+                                                     .SendTheseFiles = New ObjectModel.Collection(Of String) From {"a & b.txt", "c.txt"}, .BCCWanted = True, .BCCRecipient = "boss@example.com", .DataFilePath = folder & "R&D.csv"})
             Next
             Assert.Contains("<SendTheseFiles>" & vbNewLine & vbTab & vbTab & "<FilePath0>a &amp; b.txt</FilePath0>", emails(0).ToXML())
             h.Schedule(emails.ToArray())
@@ -55,6 +55,7 @@ Public Class ScheduleFileTests
             Assert.Equal({"a & b.txt", "c.txt"}, loaded.Item(1).SendTheseFiles)
             Assert.Equal("Every 1 Day from 2026-01-05 09:00", loaded.Item(1).SeriesInfo)
             Assert.Equal("boss@example.com", loaded.Item(1).BCCRecipient)
+            Assert.Equal(h.Folder & "Second" & Path.DirectorySeparatorChar & "R&D.csv", loaded.Item(1).DataFilePath)
 
             Assert.True(loaded.Remove(1))
             Assert.True(loaded.Remove(42))
@@ -70,6 +71,12 @@ Public Class ScheduleFileTests
             File.WriteAllText(h.Folder & "ScheduledEmailsPro.xml", "<ScheduledEmails><ScheduledEmail><UniqueId>3</UniqueId></ScheduledEmail></ScheduledEmails>")
             Assert.False(New CScheduledEmails().Load())
             Assert.Contains("RecurringEmailPro.ReadSettingsFromXML", h.Boxes)
+            ' A template that is gone from its path is looked for beside the schedule file.
+            File.WriteAllText(h.Folder & "Moved.oft", "")
+            File.WriteAllText(h.Folder & "ScheduledEmailsPro.xml", "<ScheduledEmails><ScheduledEmail><TemplateFilePath>/gone/Moved.oft</TemplateFilePath><SendTheseFiles/></ScheduledEmail></ScheduledEmails>")
+            Dim moved As New CScheduledEmails
+            Assert.True(moved.Load())
+            Assert.Equal(h.Folder & "Moved.oft", moved.Item(0).TemplateFilePath)
             File.WriteAllText(h.Folder & "ScheduledEmailsPro.xml", "")
             Dim empty As New CScheduledEmails
             Assert.True(empty.Load())
@@ -98,6 +105,7 @@ Public Class RecipientDetailsTests
             Dim memberDetails As Object = CreateObject("CRecipientDetails_NET.CRecipientDetails")
             Assert.True(memberDetails.LoadDLMember(member, session))
             Assert.Equal({"Ann", "Smith", "Acme Ltd"}, {memberDetails.FirstName, memberDetails.LastName, memberDetails.CompanyName})
+            Assert.Empty(h.Boxes)
         End Using
     End Sub
 End Class

@@ -108,7 +108,7 @@ Public Class Harness
     Public Function Template(ByVal name As String, ByVal recipients As String, ByVal body As String, Optional ByVal contentType As String = "text/plain") As String
         Directory.CreateDirectory(Folder & "Templates")
         Dim fileName As String = Folder & "Templates" & Path.DirectorySeparatorChar & name & ".oft"
-        File.WriteAllText(fileName, "From: me@example.com" & vbCrLf & "To: " & recipients & vbCrLf & "Subject: " & name & vbCrLf &
+        File.WriteAllText(fileName, "From: ""Me & \""Co\"""" <me@example.com>" & vbCrLf & "To: " & recipients & vbCrLf & "Subject: " & name & vbCrLf &
                           "Content-Type: " & contentType & "; charset=utf-8" & vbCrLf & vbCrLf & body & vbCrLf)
         Return fileName
     End Function

@@ -63,10 +63,13 @@ Public Class LateAndRetryTests
     <Fact>
     Public Sub AFailedLateSendKeepsTheSaveOfAnEarlierSendOfTheTick()
         Using h As New Harness
-            h.Schedule(h.Email(h.Template("OnTime", "ann@example.com", "Hi")), h.Email(h.Folder & "missing.oft", -60))
+            ' The last entry has no first send date, which fails the tick after the others.
+            Dim broken As New CScheduledEmail With {.TemplateFilePath = h.Folder & "missing.oft", .FirstSendDate = "", .LastSentDate = Date.Now.AddDays(-1).ToString(), .SeriesInfo = "Every 1 Day from 2026-01-05 09:00"}
+            h.Schedule(h.Email(h.Template("OnTime", "ann@example.com", "Hi")), h.Email(h.Folder & "missing.oft", -60), broken)
             h.Answer(PromptTitle, "Yes")
             h.Tick()
             Assert.Equal("OnTime", h.Sent().Single().Subject)
+            Assert.Contains("RecurringEmailPro.Timer.Tick", h.Boxes)
             Assert.NotEqual("", h.Reload().Item(0).LastSentDate)
         End Using
     End Sub
@@ -78,11 +81,17 @@ Public Class LateAndRetryTests
         Using h As New Harness
             Dim scheduled = h.Email(h.Template("Shown", "ann@example.com", "Look"))
             scheduled.DisplayBeforeSending = True
+            File.WriteAllText(h.Folder & "report.txt", "numbers")
+            scheduled.SendTheseFiles = New ObjectModel.Collection(Of String) From {h.Folder & "report.txt"}
+            scheduled.DeleteFilesAfterSend = True
             h.Schedule(scheduled)
             h.Answer("Send?", answer)
             h.Tick()
             Assert.Equal(sentCount, h.Sent("Outbox").Length)
             Assert.Contains("Send?", h.Boxes)
+            ' A declined message keeps its files and is recorded as cancelled.
+            Assert.Equal(sentCount = 0, File.Exists(h.Folder & "report.txt"))
+            Assert.Equal(sentCount = 0, h.Reload().Item(0).CancelledLastSend)
             Assert.Null(h.OlApp.ActiveInspector())
         End Using
     End Sub
@@ -117,9 +126,12 @@ Public Class LateAndRetryTests
                                        End Sub)
             Assert.True(h.Reload().Item(0).CancelledLastSend)
             Assert.Contains("Schedule Recurring Email Error", h.Boxes)
+            ' Neither the retry that gave up nor one set without an email ticks on.
+            Assert.False(New CRetryEmail().SetTimer())
             Harness.Pump(Function() False, 1)
             Assert.Empty(h.Sent("Outbox"))
             Assert.Empty(h.Sent())
+            Assert.DoesNotContain("RecurringEmailPro.RetryTimer.Tick", h.Boxes)
         End Using
     End Sub
 End Class

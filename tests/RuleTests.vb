@@ -37,6 +37,14 @@ Public Class RecurrenceTests
             Assert.Equal(New Date(2020, 2, 1, 8, 0, 0), CDate(unsent.GetNextOccurrenceDate(5)))
             unsent.FirstSendDate = ""
             Assert.Equal("Series Ended", unsent.GetNextOccurrenceDate(5))
+
+            ' A first send in the current minute is still due, whatever the milliseconds.
+            Harness.Pump(Function() Date.Now.Second < 55)
+            Dim thisMinute As Date = Date.Now
+            thisMinute = thisMinute.AddTicks(-(thisMinute.Ticks Mod TimeSpan.TicksPerMinute))
+            unsent.FirstSendDate = thisMinute.ToString()
+            unsent.SeriesInfo = "Every 1 Day from " & Text(thisMinute.AddMinutes(1))
+            Assert.Equal(thisMinute, CDate(unsent.GetNextOccurrenceDate(5)))
         End Using
     End Sub
 
@@ -63,11 +71,13 @@ Public Class SubstitutionTests
 
     <Fact>
     Public Sub MyReplaceTakesTheValueOrTheDefault()
-        Using New Harness
+        Using h As New Harness
             Dim nodes = Values("<substitute keyword=""First Name"">CDATA[Ann]</substitute><substitute keyword=""City"">CDATA[]</substitute>")
             Assert.Equal("Hi Ann from Oslo!", GlobalShared.MyReplace("Hi [Substitute: first name, Default: ""x""] from [Substitute: City, Default: ""Oslo""]!", nodes, True))
             Assert.Equal("Hi there", GlobalShared.MyReplace("Hi [Substitute: Title, Default: &quot;there&quot;]", nodes, False))
             Assert.False(GlobalShared.m_doNotSend)
+            Assert.Equal(" and Ann", GlobalShared.MyReplace("[Substitute: City, Default: """"] and [Substitute: First Name, Default: ""x""]", nodes, True))
+            Assert.Empty(h.Boxes)
         End Using
     End Sub
 
@@ -106,6 +116,8 @@ Public Class SubstitutionTests
         Dim plain As New CAddressEntry With {.Name = "bob@example.com", .Address = "bob@example.com", .EmailAddressesAsBlankNamesWanted = 1}
         Assert.Equal("", plain.Name)
         Assert.Equal("Ann (Sales)", New CAddressEntry With {.Name = "Ann (Sales)"}.Name)
+        Dim quoted As New CAddressEntry With {.Name = "Ann Smith", .Address = """ann@example.com"""}
+        Assert.Equal({"Ann Smith", "ann@example.com"}, {quoted.Name, quoted.Address})
     End Sub
 End Class
 

@@ -50,15 +50,16 @@ Public Class CRetryEmail
             .StartTimer()
         End With
 
-        ' The timer is already running at this point. The result only reports whether both an
-        ' email and an Outlook application were supplied.
+        ' The timer is already running at this point. Without both an email and an Outlook
+        ' application it is stopped again and False is returned.
         If m_scheduledEmail Is Nothing Then
             blnTimerOpen = False
         Else
             blnTimerOpen = True
         End If
 
-        If m_olApp Is Nothing Then
+        If m_olApp Is Nothing Or Not blnTimerOpen Then
+            m_retryTimer.StopTimer()
             Return False
         Else
             Return blnTimerOpen

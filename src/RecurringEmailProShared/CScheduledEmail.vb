@@ -353,8 +353,8 @@ Public Class CScheduledEmail
             Else
                 DateInRecurringValue = CDate(DateInRawValue)
                 CurrentDateTime = Now
-                'Trim off the seconds so that we can just compare hours and minutes
-                CurrentDateTime = CurrentDateTime.AddSeconds(-CurrentDateTime.Second)
+                'Trim off the seconds and their fractions so that we can just compare hours and minutes
+                CurrentDateTime = CurrentDateTime.AddTicks(-(CurrentDateTime.Ticks Mod TimeSpan.TicksPerMinute))
                 ' Example: 10:15:42 becomes 10:15:00, so a first send date of 10:15 still counts
                 ' as due for the rest of that minute. CDate parses in the current culture, the
                 ' format SendEmail writes LastSentDate in.
@@ -548,6 +548,7 @@ ErrorHandler:
                     WriteToLog("SendEmail", "User shown first email and selected to begin campaign")
                 Else
                     WriteToLog("SendEmail", "User shown first email and selected to cancel")
+                    enableSendWanted = False
                     ' close the inspector
                     sendInspector.Close(Outlook.OlInspectorClose.olDiscard)
                     YSUtil_DestroyComObject(sendInspector)
@@ -594,9 +595,9 @@ ErrorHandler:
 
             End If
 
-            ' Both answers to the preview question reach this point, so a declined preview is also
-            ' recorded as sent.
-            m_cancelledLastSend = False
+            ' Both answers to the preview question reach this point; a declined preview is recorded
+            ' as cancelled.
+            m_cancelledLastSend = Not enableSendWanted
             ' Stored as text in the current culture's date format; GetNextOccurrenceDate reads it
             ' back with CDate.
             m_lastSentDate = Now
@@ -611,7 +612,7 @@ ErrorHandler:
         'Cleanup
         lastLineNumber = 36
 
-        If m_deleteFilesAfterSend Then
+        If m_deleteFilesAfterSend And enableSendWanted Then
             'If we specified to delete files after send, delete them now (including ones that were manually added and not part of the folder)
 
             For X = 0 To safeAttachmentList.Count - 1
@@ -758,7 +759,7 @@ ErrorHandler:
         End If
         WriteToLog("SendEmailToIndividuallyRecipients", "SenderName: " & safeMailItem.SenderName)
 
-        recipientSenderEntryId = recipientSenderEntryId & " SenderName=""" & safeMailItem.SenderName & """"
+        recipientSenderEntryId = recipientSenderEntryId & " SenderName=""" & XMLEncode(safeMailItem.SenderName) & """"
 
         ' The declaration says UTF-16 because WriteToDataFile writes with Encoding.Unicode, so
         ' keep the two in step. Passing False starts a new file.
@@ -1005,7 +1006,7 @@ ErrorHandler:
 
 
         'Now Cleanup
-        If m_deleteFilesAfterSend Then
+        If m_deleteFilesAfterSend And enableSendWanted Then
             'If we specified to delete files after send, delete them now (including ones that were manually added and not part of the folder)
 
             For X = 0 To safeAttachmentList.Count - 1
@@ -1099,12 +1100,12 @@ ErrorHandler:
         retXML = retXML & vbTab & "<PerformSendReceiveEveryNMessages>" & m_PerformSendReceiveEveryNMessages & "</PerformSendReceiveEveryNMessages>" & vbNewLine
         retXML = retXML & vbTab & "<PerformSendReceiveEveryNMessagesDelay>" & m_PerformSendReceiveEveryNMessagesDelay & "</PerformSendReceiveEveryNMessagesDelay>" & vbNewLine
         retXML = retXML & vbTab & "<UseDataAddresses>" & m_UseDataAddresses & "</UseDataAddresses>" & vbNewLine
-        retXML = retXML & vbTab & "<SendToIndividuallyDataPath>" & m_SendToIndividuallyDataPath & "</SendToIndividuallyDataPath>" & vbNewLine
+        retXML = retXML & vbTab & "<SendToIndividuallyDataPath>" & XMLEncode(m_SendToIndividuallyDataPath) & "</SendToIndividuallyDataPath>" & vbNewLine
         ' Date.ToString uses the current culture, so reading it back needs the same culture.
         retXML = retXML & vbTab & "<SendToIndividuallyDataDateTime>" & m_SendToIndividuallyDataDateTime.ToString & "</SendToIndividuallyDataDateTime>" & vbNewLine
-        retXML = retXML & vbTab & "<DataFilePath>" & m_DataFilePath & "</DataFilePath>" & vbNewLine
+        retXML = retXML & vbTab & "<DataFilePath>" & XMLEncode(m_DataFilePath) & "</DataFilePath>" & vbNewLine
         retXML = retXML & vbTab & "<BCCWanted>" & m_BCCWanted & "</BCCWanted>" & vbNewLine
-        retXML = retXML & vbTab & "<BCCRecipient>" & m_BCCRecipient & "</BCCRecipient>" & vbNewLine
+        retXML = retXML & vbTab & "<BCCRecipient>" & XMLEncode(m_BCCRecipient) & "</BCCRecipient>" & vbNewLine
         retXML = retXML & "</ScheduledEmail>" & vbNewLine
 
         Return retXML
@@ -1308,7 +1309,7 @@ ErrorHandler:
 
         lastLineNumber = 2
 
-        retVal = "<recipient address=""" & myAddressEntry.Address & """ EXAddress=""" & myAddressEntry.Address & """>" & vbNewLine
+        retVal = "<recipient address=""" & XMLEncode(myAddressEntry.Address) & """ EXAddress=""" & XMLEncode(myAddressEntry.Address) & """>" & vbNewLine
 
         lastLineNumber = 4
 
@@ -1321,7 +1322,7 @@ ErrorHandler:
             ' "CDATA[...]" here is plain element text, not an XML CDATA section. The value must
             ' still be XML-encoded, and readers strip the markers themselves, as ShowFirstMessage
             ' does.
-            retVal = retVal & "  <substitute keyword=""Column " & substitutionKey & """>CDATA[" & XMLEncode(substitutionValue) & "]</substitute>" & vbNewLine
+            retVal = retVal & "  <substitute keyword=""Column " & XMLEncode(substitutionKey) & """>CDATA[" & XMLEncode(substitutionValue) & "]</substitute>" & vbNewLine
         Next
         retVal = retVal & "</recipient>"
         Return retVal
@@ -1952,7 +1953,7 @@ ErrorHandler:
                             X = X + 1
 
                             lastLineNumber = 38
-                            recipientNode = nodeListNodes.Item(X)
+                            recipientNode = node.ParentNode.ChildNodes.Item(X)
 
                             lastLineNumber = 39
 
@@ -1960,7 +1961,7 @@ ErrorHandler:
                                 smtpAddress = Trim(recipientNode.Attributes.GetNamedItem("address").InnerText)
                             End If
 
-                            If X >= nodeListNodes.Count Then
+                            If X >= node.ParentNode.ChildNodes.Count Then
                                 KeepChecking = False
                             End If
 

@@ -29,6 +29,7 @@ Public Class CScheduledEmails
 
     Public Function Add(ByVal scheduledEmail As CScheduledEmail) As Boolean
         m_scheduledEmails.Add(scheduledEmail)
+        Add = True
     End Function
 
     Public Function Remove(ByVal uniqueId As Integer) As Boolean
@@ -116,6 +117,7 @@ Public Class CScheduledEmails
 
 ERROR_HANDLER:
         Call YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, , "RecurringEmailPro.LoadXMLFile")
+        If Not sr Is Nothing Then sr.Close()
         LoadXMLFile = False
 
     End Function
@@ -171,7 +173,7 @@ ERROR_HANDLER:
                 ' Fix template file path all the time to reflect on current shared folder path
                 If Not My.Computer.FileSystem.FileExists(scheduledEmail.TemplateFilePath) Then
                     theFileWOPath = Path.GetFileName(scheduledEmail.TemplateFilePath)
-                    newFilePath = theNetworkLocation & Path.DirectorySeparatorChar & theFileWOPath
+                    newFilePath = Path.GetDirectoryName(theNetworkLocation) & Path.DirectorySeparatorChar & theFileWOPath
                     If My.Computer.FileSystem.FileExists(newFilePath) Then scheduledEmail.TemplateFilePath = newFilePath
                 End If
 

@@ -92,6 +92,7 @@ Public Module GlobalShared
         myExpression = Replace(myExpression, "&", "&amp;")
         myExpression = Replace(myExpression, "<", "&lt;")
         myExpression = Replace(myExpression, ">", "&gt;")
+        myExpression = Replace(myExpression, """", "&quot;")
 
         XMLEncode = myExpression
 
@@ -102,9 +103,10 @@ Public Module GlobalShared
 
         myExpression = expression
 
-        myExpression = Replace(myExpression, "&amp;", "&")
         myExpression = Replace(myExpression, "&lt;", "<")
         myExpression = Replace(myExpression, "&gt;", ">")
+        myExpression = Replace(myExpression, "&quot;", """")
+        myExpression = Replace(myExpression, "&amp;", "&")
 
         XMLDecode = myExpression
 
@@ -280,7 +282,7 @@ Public Module GlobalShared
 
             lastLine = 16
 
-            tempStartPos = Len(tempBeforeText) + Len(tempResult)
+            tempStartPos = Len(tempBeforeText) + Len(tempResult) + 1
             startPos = MyInStr(tempStartPos, bodyText, "[Substitute", CompareMethod.Text)
 
         Loop
@@ -553,6 +555,8 @@ L0:
 
         Catch ex As Exception
             CYSUtil.YSUtil_MsgBox("Error occurred.  LastLineNumber: " & CStr(lastLine) & ";  Reason: " & ex.Message, 0, "RecurringEmailPro.ConvertExcelToCSV")
+            If Not myExcel Is Nothing Then myExcel.Quit()
+            CYSUtil.YSUtil_DestroyComObject(myExcel)
         End Try
 
         Return fileName
@@ -593,7 +597,7 @@ L0:
 
                     For columnCounter As Integer = 0 To addColumnNames.Count - 1
 
-                        Dim column As DataColumn = New DataColumn(columnLetters(columnCounter))
+                        Dim column As DataColumn = New DataColumn(If(columnCounter < 26, columnLetters(columnCounter), columnLetters(columnCounter \ 26 - 1) & columnLetters(columnCounter Mod 26)))
                         column.AllowDBNull = True
                         tempData.Columns.Add(column)
 
