@@ -95,6 +95,23 @@ Public Class DataFileCampaignTests
     End Sub
 
     <Fact>
+    Public Sub PreviewGoesToTheFirstRecipientWithAnAddress()
+        Using h As New Harness
+            File.WriteAllText(h.Folder & "customers.csv", "Email,Name" & vbLf & "carl@example.com,Carl" & vbLf)
+            Dim scheduled = DataCampaign(h, h.Folder & "customers.csv")
+            scheduled.DisplayBeforeSending = True
+            ' The template's first recipient is a name that resolves to no address.
+            h.Template("Offer", "Nobody:;", "Hi [Substitute: Column 2, Default: ""friend""]")
+            h.Schedule(scheduled)
+            h.Answer("Start Sending?", "Yes")
+            h.Tick()
+            Assert.True(Harness.Pump(Function() h.Sent().Length = 1))
+            Assert.Equal("Hi Carl", h.Bodies()("carl@example.com"))
+            Assert.Equal({"Start Sending?"}, h.Boxes)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ExcelWorkbookFeedsAnHtmlCampaign()
         Using h As New Harness
             Dim scheduled = DataCampaign(h, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "Customers.xlsx"), True)

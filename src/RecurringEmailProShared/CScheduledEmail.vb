@@ -1953,7 +1953,7 @@ ErrorHandler:
                             X = X + 1
 
                             lastLineNumber = 38
-                            recipientNode = node.ParentNode.ChildNodes.Item(X)
+                            recipientNode = nodeListNodes.Item(0).ChildNodes.Item(X)
 
                             lastLineNumber = 39
 
@@ -1961,7 +1961,7 @@ ErrorHandler:
                                 smtpAddress = Trim(recipientNode.Attributes.GetNamedItem("address").InnerText)
                             End If
 
-                            If X >= node.ParentNode.ChildNodes.Count Then
+                            If X >= nodeListNodes.Item(0).ChildNodes.Count Then
                                 KeepChecking = False
                             End If
 

@@ -388,6 +388,7 @@ ERROR_HANDLER:
         Call YSUtil_MsgBox("Warning: Could not write to file '" & sFile & "'.  Reason: " & Err.Description, , "RecurringEmailPro.SaveXMLFile")
         Call Err.Clear()
         SaveXMLFile = False
+        If Not tw Is Nothing Then tw.Close()
     End Function
 
 
