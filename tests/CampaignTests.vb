@@ -138,6 +138,14 @@ Public Class CampaignControlTests
         Return scheduled
     End Function
 
+    ''' <summary>Pauses the campaign at its first message and closes its window.</summary>
+    Private Shared Sub PauseAndCloseTheWindow(ByVal h As Harness)
+        Start(h, 1)
+        h.Answer(ProgressTitle, "Pause Sending")
+        h.Tick()
+        ProgressWindow().Close()
+    End Sub
+
     Private Shared Function ProgressWindow() As Form
         Return System.Windows.Forms.Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Name = "frmBackgroundProgress" AndAlso f.Visible)
     End Function
@@ -199,10 +207,7 @@ Public Class CampaignControlTests
     <Fact>
     Public Sub CancelInAWindowShownForAPausedCampaign()
         Using h As New Harness
-            Start(h, 1)
-            h.Answer(ProgressTitle, "Pause Sending")
-            h.Tick()
-            ProgressWindow().Close()
+            PauseAndCloseTheWindow(h)
             h.AddIn.YSSendMessage("1")
             CType(ProgressWindow().Controls.Find("cmdCancel", True).Single(), Button).PerformClick()
             Assert.Equal("Cancelled", GetSetting(h.Title, "RecurringEmailPro", "SendState"))
@@ -226,10 +231,7 @@ Public Class CampaignControlTests
     <Fact>
     Public Sub HostMessagesShowSuspendResumeAndHalt()
         Using h As New Harness
-            Start(h, 1)
-            h.Answer(ProgressTitle, "Pause Sending")
-            h.Tick()
-            ProgressWindow().Close()
+            PauseAndCloseTheWindow(h)
             h.AddIn.YSSendMessage("2")
             Assert.Equal("Suspended", GetSetting(h.Title, "RecurringEmailPro", "SendState"))
             h.AddIn.YSSendMessage("1")
