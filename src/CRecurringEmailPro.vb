@@ -285,7 +285,7 @@ Catch_Exception:
 				Dim olInspector As Outlook.Inspector = olApp.ActiveInspector
 				' The text goes in through a Redemption SafeInspector wrapped around the active
 				' Outlook inspector.
-				Dim safeInspector As Redemption.SafeInspector = CType(CreateObject("SSOutlook.SSSafeInspector"), Redemption.SafeInspector)
+				Dim safeInspector As Redemption.SafeInspector = CreateObject("SSOutlook.SSSafeInspector")
 				safeInspector.Item = olInspector
 				' Logs which editor objects the safe inspector exposes for the current item.
 				WriteToLog("ButtonAction", "Typename: " & OutlookTypeName(safeInspector))
@@ -328,20 +328,20 @@ Catch_Exception:
 
 				WriteToLog("ButtonAction", "Button pressed: " & buttonString)
 
-				Dim substituteDefault1 As String = GetSetting(YSUtil_GetAppTitle(), "RecurringEmailPro", "SubstituteDefault", "Customer")
-				Dim columnText1 As String = "[Substitute: " & buttonString & ", Default: " & Chr(34) & substituteDefault1 & Chr(34) & "]"
-				Dim safeInspector1 As Redemption.SafeInspector = CType(CreateObject("SSOutlook.SSSafeInspector"), Redemption.SafeInspector)
+				Dim substituteDefault As String = GetSetting(YSUtil_GetAppTitle(), "RecurringEmailPro", "SubstituteDefault", "Customer")
+				Dim columnText As String = "[Substitute: " & buttonString & ", Default: " & Chr(34) & substituteDefault & Chr(34) & "]"
+				Dim safeInspector As Redemption.SafeInspector = CreateObject("SSOutlook.SSSafeInspector")
 
-				Dim olApp1 As Outlook.Application = GlobalShared.m_engine.olApp
-				Dim olInspector1 As Outlook.Inspector = olApp1.ActiveInspector
+				Dim olApp As Outlook.Application = GlobalShared.m_engine.olApp
+				Dim olInspector As Outlook.Inspector = olApp.ActiveInspector
 
-				safeInspector1.Item = olInspector1
+				safeInspector.Item = olInspector
 
-				InsertText(safeInspector1, columnText1)
+				InsertText(safeInspector, columnText)
 
-				olInspector1 = Nothing
-				safeInspector1 = Nothing
-				olApp1 = Nothing
+				olInspector = Nothing
+				safeInspector = Nothing
+				olApp = Nothing
 		End Select
 	End Function
 
