@@ -61,7 +61,7 @@ Partial Public Class CRecurringEmailPro
 
 		'  Save AddInId for use when ExeViaId is fired
 		'  This is how we would learn that a scheduled send should be used...startup, exeviaid, exesend, exestop, shutdown
-		SaveSetting(YSUtil_GetAppTitle(), "RecurringEmailPro", "AddInId", CStr(76))
+		SaveSetting(YSUtil_GetAppTitle(), "RecurringEmailPro", "AddInId", CStr(m_addInId))
 
 		Exit Function
 
@@ -103,21 +103,21 @@ Catch_Exception:
 				' goes to the handler. Only the values 1 to 4 reach frmBackgroundProgress, and
 				' other numbers are ignored.
 				Select Case CInt(theMessage)
-					Case 1
+					Case m_cmdInternalShow
 						Dim frmBackgroundProgress As New frmBackgroundProgress
-						frmBackgroundProgress.Command(1)
+						frmBackgroundProgress.Command(m_cmdInternalShow)
 						frmBackgroundProgress = Nothing
-					Case 2
+					Case m_cmdInternalPause
 						Dim frmBackgroundProgress As New frmBackgroundProgress
-						frmBackgroundProgress.Command(2)
+						frmBackgroundProgress.Command(m_cmdInternalPause)
 						frmBackgroundProgress = Nothing
-					Case 3
+					Case m_cmdInternalResume
 						Dim frmBackgroundProgress As New frmBackgroundProgress
-						frmBackgroundProgress.Command(3)
+						frmBackgroundProgress.Command(m_cmdInternalResume)
 						frmBackgroundProgress = Nothing
-					Case 4
+					Case m_cmdInternalHalt
 						Dim frmBackgroundProgress As New frmBackgroundProgress
-						frmBackgroundProgress.Command(4)
+						frmBackgroundProgress.Command(m_cmdInternalHalt)
 						frmBackgroundProgress = Nothing
 				End Select
 		End Select
@@ -145,7 +145,7 @@ Catch_Exception:
 		m_timer.CallerFriendlyName = "Schedule Recurring Email Pro"
 		' The first tick comes one minute after the explorer opens. Each tick then applies the
 		' TimerInterval setting.
-		m_timer.Interval = 60000
+		m_timer.Interval = m_oneMinuteInMilliseconds
 		m_timer.StartTimer()
 		m_currentlyAsking = False
 
@@ -208,24 +208,24 @@ Catch_Exception:
 			GlobalShared.m_engine.YSSendMessageToModule("engine", "invalidate")
 
 			' These button ids must match the cases in YSButtonAction.
-			GlobalShared.m_engine.YSAddButtonInspector(Me, 6, 0, "Insert Title", False, GlobalShared.m_insp, "RecurringEmailPro", "Job Title")
-			GlobalShared.m_engine.YSAddButtonInspector(Me, 3, 0, "Insert First Name", False, GlobalShared.m_insp, "RecurringEmailPro", "First Name")
-			GlobalShared.m_engine.YSAddButtonInspector(Me, 4, 0, "Insert Last Name", False, GlobalShared.m_insp, "RecurringEmailPro", "Last Name")
-			GlobalShared.m_engine.YSAddButtonInspector(Me, 5, 0, "Insert Company Name", False, GlobalShared.m_insp, "RecurringEmailPro", "Company Name")
+			GlobalShared.m_engine.YSAddButtonInspector(Me, m_btnIdInsertTitle, 0, "Insert Title", False, GlobalShared.m_insp, "RecurringEmailPro", "Job Title")
+			GlobalShared.m_engine.YSAddButtonInspector(Me, m_btnIdInsertFirstName, 0, "Insert First Name", False, GlobalShared.m_insp, "RecurringEmailPro", "First Name")
+			GlobalShared.m_engine.YSAddButtonInspector(Me, m_btnIdInsertLastName, 0, "Insert Last Name", False, GlobalShared.m_insp, "RecurringEmailPro", "Last Name")
+			GlobalShared.m_engine.YSAddButtonInspector(Me, m_btnIdInsertCompanyName, 0, "Insert Company Name", False, GlobalShared.m_insp, "RecurringEmailPro", "Company Name")
 		Else
 			'  Need to invalidate it, to remove the default ones added
 			GlobalShared.m_engine.YSSendMessageToModule("engine", "invalidate")
 
-			GlobalShared.m_engine.YSAddButtonInspector(Me, 11, 0, "Insert Column 1", False, GlobalShared.m_insp, "RecurringEmailPro", "Column 1")
-			GlobalShared.m_engine.YSAddButtonInspector(Me, 12, 0, "Insert Column 2", False, GlobalShared.m_insp, "RecurringEmailPro", "Column 2")
-			GlobalShared.m_engine.YSAddButtonInspector(Me, 13, 0, "Insert Column 3", False, GlobalShared.m_insp, "RecurringEmailPro", "Column 3")
-			GlobalShared.m_engine.YSAddButtonInspector(Me, 14, 0, "Insert Column 4", False, GlobalShared.m_insp, "RecurringEmailPro", "Column 4")
-			GlobalShared.m_engine.YSAddButtonInspector(Me, 15, 0, "Insert Column 5", False, GlobalShared.m_insp, "RecurringEmailPro", "Column 5")
-			GlobalShared.m_engine.YSAddButtonInspector(Me, 16, 0, "Insert Column 6", False, GlobalShared.m_insp, "RecurringEmailPro", "Column 6")
-			GlobalShared.m_engine.YSAddButtonInspector(Me, 17, 0, "Insert Column 7", False, GlobalShared.m_insp, "RecurringEmailPro", "Column 7")
-			GlobalShared.m_engine.YSAddButtonInspector(Me, 18, 0, "Insert Column 8", False, GlobalShared.m_insp, "RecurringEmailPro", "Column 8")
-			GlobalShared.m_engine.YSAddButtonInspector(Me, 19, 0, "Insert Column 9", False, GlobalShared.m_insp, "RecurringEmailPro", "Column 9")
-			GlobalShared.m_engine.YSAddButtonInspector(Me, 20, 0, "Insert Column 10", False, GlobalShared.m_insp, "RecurringEmailPro", "Column 10")
+			GlobalShared.m_engine.YSAddButtonInspector(Me, m_btnIdInsertColumn1, 0, "Insert Column 1", False, GlobalShared.m_insp, "RecurringEmailPro", "Column 1")
+			GlobalShared.m_engine.YSAddButtonInspector(Me, m_btnIdInsertColumn2, 0, "Insert Column 2", False, GlobalShared.m_insp, "RecurringEmailPro", "Column 2")
+			GlobalShared.m_engine.YSAddButtonInspector(Me, m_btnIdInsertColumn3, 0, "Insert Column 3", False, GlobalShared.m_insp, "RecurringEmailPro", "Column 3")
+			GlobalShared.m_engine.YSAddButtonInspector(Me, m_btnIdInsertColumn4, 0, "Insert Column 4", False, GlobalShared.m_insp, "RecurringEmailPro", "Column 4")
+			GlobalShared.m_engine.YSAddButtonInspector(Me, m_btnIdInsertColumn5, 0, "Insert Column 5", False, GlobalShared.m_insp, "RecurringEmailPro", "Column 5")
+			GlobalShared.m_engine.YSAddButtonInspector(Me, m_btnIdInsertColumn6, 0, "Insert Column 6", False, GlobalShared.m_insp, "RecurringEmailPro", "Column 6")
+			GlobalShared.m_engine.YSAddButtonInspector(Me, m_btnIdInsertColumn7, 0, "Insert Column 7", False, GlobalShared.m_insp, "RecurringEmailPro", "Column 7")
+			GlobalShared.m_engine.YSAddButtonInspector(Me, m_btnIdInsertColumn8, 0, "Insert Column 8", False, GlobalShared.m_insp, "RecurringEmailPro", "Column 8")
+			GlobalShared.m_engine.YSAddButtonInspector(Me, m_btnIdInsertColumn9, 0, "Insert Column 9", False, GlobalShared.m_insp, "RecurringEmailPro", "Column 9")
+			GlobalShared.m_engine.YSAddButtonInspector(Me, m_btnIdInsertColumn10, 0, "Insert Column 10", False, GlobalShared.m_insp, "RecurringEmailPro", "Column 10")
 		End If
 
 	End Function
@@ -265,14 +265,14 @@ Catch_Exception:
 		' Ids 3 to 6 and 11 to 20 are the inspector buttons added in YSInspectorOpen. Other ids do
 		' nothing.
 		Select Case buttonId
-			Case 3 To 6
+			Case m_btnIdInsertFirstName To m_btnIdInsertTitle
 				' new code to allow substitute fields on keyboard shortcuts
 				Dim buttonText As String = String.Empty
-				If buttonId = 6 Then
+				If buttonId = m_btnIdInsertTitle Then
 					buttonText = "Job Title"
-				ElseIf buttonId = 3 Then
+				ElseIf buttonId = m_btnIdInsertFirstName Then
 					buttonText = "First Name"
-				ElseIf buttonId = 4 Then
+				ElseIf buttonId = m_btnIdInsertLastName Then
 					buttonText = "Last Name"
 				Else
 					buttonText = "Company Name"
@@ -299,30 +299,30 @@ Catch_Exception:
 				olInspector = Nothing
 				olApp = Nothing
 
-			Case 11 To 20
+			Case m_btnIdInsertColumn1 To m_btnIdInsertColumn10
 				' New code to allow pick lists in column fields.
 
 				Dim buttonString As String = String.Empty
 
-				If buttonId = 11 Then
+				If buttonId = m_btnIdInsertColumn1 Then
 					buttonString = "Column 1"
-				ElseIf buttonId = 12 Then
+				ElseIf buttonId = m_btnIdInsertColumn2 Then
 					buttonString = "Column 2"
-				ElseIf buttonId = 13 Then
+				ElseIf buttonId = m_btnIdInsertColumn3 Then
 					buttonString = "Column 3"
-				ElseIf buttonId = 14 Then
+				ElseIf buttonId = m_btnIdInsertColumn4 Then
 					buttonString = "Column 4"
-				ElseIf buttonId = 15 Then
+				ElseIf buttonId = m_btnIdInsertColumn5 Then
 					buttonString = "Column 5"
-				ElseIf buttonId = 16 Then
+				ElseIf buttonId = m_btnIdInsertColumn6 Then
 					buttonString = "Column 6"
-				ElseIf buttonId = 17 Then
+				ElseIf buttonId = m_btnIdInsertColumn7 Then
 					buttonString = "Column 7"
-				ElseIf buttonId = 18 Then
+				ElseIf buttonId = m_btnIdInsertColumn8 Then
 					buttonString = "Column 8"
-				ElseIf buttonId = 19 Then
+				ElseIf buttonId = m_btnIdInsertColumn9 Then
 					buttonString = "Column 9"
-				ElseIf buttonId = 20 Then
+				ElseIf buttonId = m_btnIdInsertColumn10 Then
 					buttonString = "Column 10"
 				End If
 
@@ -388,7 +388,7 @@ Catch_Exception:
 	Private ReadOnly Property IModuleAPI_Key() As String Implements IModuleAPI.Key
 		Get
 			' This key must equal the AddInId saved in YSStartup.
-			IModuleAPI_Key = CStr(76)
+			IModuleAPI_Key = CStr(m_addInId)
 		End Get
 		'  There is no put property to set this value
 	End Property
@@ -426,8 +426,8 @@ Catch_Exception:
 
 			' TimerInterval is in minutes, with a default of 5, which gives 5 * 60000 = 300000 ms.
 			' The new interval only applies once the timer is restarted at the end of this tick.
-			Dim interval As Integer = CInt(GetSetting(YSUtil_GetAppTitle(), "RecurringEmailPro", "TimerInterval", 5))
-			m_timer.Interval = interval * 60000
+			Dim interval As Integer = CInt(GetSetting(YSUtil_GetAppTitle(), "RecurringEmailPro", "TimerInterval", m_timerIntervalDefault))
+			m_timer.Interval = interval * m_oneMinuteInMilliseconds
 
 			WriteToLog("Timer.Tick", "Timer.Tick occurred")
 
@@ -639,9 +639,9 @@ Catch_Exception:
 				' send and 2 means cancel.
 				If dontAsk = True Then
 					If theLateEmailSendSetting = GlobalShared.LateEmailSendOptions.Always Then
-						aResponse = 1
+						aResponse = m_responseYes
 					Else
-						aResponse = 2
+						aResponse = m_responseNo
 					End If
 				Else
 					' The normal cursor is shown while the dialog waits for input, and the wait
@@ -665,7 +665,7 @@ Catch_Exception:
 				End If
 			End If
 			' Only a response of 1 sends. Any other response is treated as a cancel.
-			If aResponse = 1 Then
+			If aResponse = m_responseYes Then
 				WriteToLog("Ask", "Email is late...user selected to send anyway")
 				Dim olApp As Outlook.Application = GlobalShared.m_engine.olApp
 				Dim result As Boolean

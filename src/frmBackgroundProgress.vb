@@ -3,6 +3,7 @@ Option Explicit On
 
 Imports VB = Microsoft.VisualBasic
 Imports System.ComponentModel
+Imports RecurringEmailPro.RecurringEmailProShared.GlobalShared
 
 Partial Public Class frmBackgroundProgress
 	Inherits System.Windows.Forms.Form
@@ -11,22 +12,22 @@ Partial Public Class frmBackgroundProgress
 	''' Outlook passes 1 = show, 2 = suspend, 3 = resume, 4 = halt; any other value does nothing.
 	''' </summary>
 	Public Function Command(ByRef internalCommand As Integer) As Boolean
-		If internalCommand = 1 Then 'Show
+		If internalCommand = m_cmdInternalShow Then 'Show
             WriteToLog("OutlookMessage", "Show cmd from Outlook")
             Me.Show()
-        ElseIf internalCommand = 2 Then 'Suspend
+        ElseIf internalCommand = m_cmdInternalPause Then 'Suspend
             WriteToLog("OutlookMessage", "Suspend cmd from Outlook")
             ' Suspend only saves the state; it does not stop a running worker or change the
             ' buttons.
             VB.SaveSetting(m_appTitle, "RecurringEmailPro", "SendState", "Suspended")
-		ElseIf internalCommand = 3 Then 'Resume
+		ElseIf internalCommand = m_cmdInternalResume Then 'Resume
             WriteToLog("OutlookMessage", "Resuming cmd from Outlook")
             ' Resume and halt reuse the button handlers so the saved state, label and buttons
             ' change the same way as a user click. The form is shown first, so the resumed
             ' campaign has its window.
             Me.Show()
             cmdResume_Click(cmdResume, New System.EventArgs())
-        ElseIf internalCommand = 4 Then 'Halt
+        ElseIf internalCommand = m_cmdInternalHalt Then 'Halt
             WriteToLog("OutlookMessage", "Halt cmd from Outlook")
             cmdCancel_Click(cmdCancel, New System.EventArgs())
         End If

@@ -1,3 +1,5 @@
+Imports RecurringEmailPro.RecurringEmailProShared.GlobalShared
+
 ''' <summary>
 ''' Asks whether a late email is still sent. Response is 1 for Yes (send) and 2 for No (cancel);
 ''' ApplyToAll says whether the answer covers the other late emails of this timer tick.
@@ -19,12 +21,12 @@ Public Class frmYesNoPrompt
 	End Property
 
 	Private Sub cmdYes_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdYes.Click
-		m_response = 1
+		m_response = m_responseYes
 		Me.Close()
 	End Sub
 
 	Private Sub cmdNo_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdNo.Click
-		m_response = 2
+		m_response = m_responseNo
 		Me.Close()
 	End Sub
 
