@@ -36,7 +36,7 @@ Public Class CRecipientDetails
     Public Function LoadDLMember(ByVal DLMember As RDOAddressEntry, ByVal myRDOSession As RDOSession) As Boolean
         ' Any failure shows a message box and returns False, keeping whatever fields were already
         ' set.
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         Dim outc As Redemption.RDOContactItem
         Dim trueAddressEntry As RDOAddressEntry
@@ -86,7 +86,7 @@ Public Class CRecipientDetails
         trueAddressEntry = Nothing
         Return (True)
 
-L0:
+ErrorHandler:
         ' LoadDLMember is never assigned before this point, so this returns False.
         ElnetoShared.CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "RecurringEmailPro.CRecipientDetails.LoadDLMember")
         Return LoadDLMember
@@ -101,7 +101,7 @@ L0:
     '  Returns:  True or False
     '
     Public Function Load(ByVal recip As Redemption.RDORecipient, ByVal myRDOSession As Redemption.RDOSession) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         Dim useThisMailAddress As Boolean
         Dim RawAddress As String
@@ -178,7 +178,7 @@ L0:
 
         Return (True)
 
-L0:
+ErrorHandler:
         ' Load is never assigned before this point, so this returns False.
         ElnetoShared.CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "RecurringEmailPro.CRecipientDetails.Load")
         Return Load
@@ -194,7 +194,7 @@ L0:
     '  Returns:  True or False
     '
     Private Function FindContact(ByVal SMTPAddress As String, ByVal myRDOSession As Redemption.RDOSession, ByVal myRDOFolder As RDOFolder) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Dim defaultContacts As RDOFolder
         Dim lookDefault As Boolean
 
@@ -222,7 +222,7 @@ L0:
         Return (FindContact)
 
 ' Returns the result so far; contact fields may already be partly overwritten.
-L0:
+ErrorHandler:
         ElnetoShared.CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, 0, "RecurringEmailPro.CRecipients.FindContact")
         Return (FindContact)
     End Function
@@ -237,7 +237,7 @@ L0:
     '  Returns:  True or False
     '
     Private Function FindContactInFolder(ByVal SMTPAddress As String, ByVal myRDOSession As Redemption.RDOSession, ByVal myRDOFolder As RDOFolder) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Dim outi As Redemption.RDOItems
         Dim SortField As String
         Dim AddField As String
@@ -303,7 +303,7 @@ L0:
 
         Return (FindContactInFolder)
 
-L0:
+ErrorHandler:
         ElnetoShared.CYSUtil.YSUtil_MsgBox("Error occurred at line " + CStr(locateLine) + ".  Reason: " & Err.Description, 0, "RecurringEmailPro.FindContact")
         Return (FindContactInFolder)
     End Function
@@ -314,7 +314,7 @@ L0:
     ''' callers accept Nothing.
     ''' </summary>
     Private Function GetRDOCurrentFolder(ByVal olApp As Microsoft.Office.Interop.Outlook.Application, ByVal myRDOSession As Redemption.RDOSession) As Redemption.RDOFolder
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         Dim outp As Microsoft.Office.Interop.Outlook.Explorer
         Dim outf As Microsoft.Office.Interop.Outlook.MAPIFolder
@@ -334,7 +334,7 @@ L0:
         outp = Nothing
         Return (GetRDOCurrentFolder)
 
-L0:
+ErrorHandler:
         ElnetoShared.CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, 0, "RecurringEmailPro.CRecipientsDetails.GetRDOCurrentFolder")
         Return (GetRDOCurrentFolder)
     End Function

@@ -121,7 +121,7 @@ Public Module GlobalShared
 
     Public Function MyReplace(bodyText As String, substitutionList As XmlNodeList, usingPlainText As Boolean, Optional mailItem As Object = Nothing) As String
 
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         Dim startPos, endPos, defaultStartPos, defaultEndPos, i As Integer
         Dim mySubstitutionText As String
@@ -289,7 +289,7 @@ Public Module GlobalShared
 
         Return bodyText
 
-L0:
+ErrorHandler:
         CYSUtil.YSUtil_MsgBox("Error occurred at line " & CStr(lastLine) & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "RecurringEmailPro.MyReplace")
         Return bodyText
 
@@ -314,7 +314,7 @@ L0:
 
     Private Function StripHTML(ByRef htmlText As String) As String
 
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         Dim myText As String
         Dim tempStartPos, tempEndPos As Integer
@@ -339,7 +339,7 @@ L0:
         StripHTML = Replace(myText, "&nbsp;", "", 1, -1, CompareMethod.Text)
 
         Exit Function
-L0:
+ErrorHandler:
         CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "RecurringEmailPro.StripHTML")
         StripHTML = htmlText
 
@@ -348,7 +348,7 @@ L0:
 
     Public Function ValidSMTPAddress(ByVal smtpAddress As String) As Boolean
 
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         ValidSMTPAddress = True
 
@@ -382,7 +382,7 @@ L0:
         End If
 
         Exit Function
-L0:
+ErrorHandler:
         CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "RecurringEmailPro.ValidateSMTPAddress")
         CYSUtil.YSUtil_MsgBox("SMTP Address: " & smtpAddress, MsgBoxResult.Ok, "RecurringEmailPro.ValidateSMTPAddress")
 
@@ -636,7 +636,7 @@ L0:
 
     Private Function CleanEmailAddress(ByVal emailAddress As String) As String
 
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         Dim tempEmailAddress As String
         Dim a As Integer
@@ -660,7 +660,7 @@ L0:
         CleanEmailAddress = tempEmailAddress
 
         Exit Function
-L0:
+ErrorHandler:
         CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "RecurringEmailPro.CleanEmailAddress")
 
     End Function
@@ -687,7 +687,7 @@ L0:
 
     Public Function FetchAccount(ByVal sendFromAccountWanted As String) As Microsoft.Office.Interop.Outlook.Account
 
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         Dim outlookAccount As Account = Nothing
         Dim account As Account
@@ -721,7 +721,7 @@ L0:
         FetchAccount = outlookAccount
 
         Exit Function
-L0:
+ErrorHandler:
         CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, 0, "RecurringEmailPro.FetchAccount")
         FetchAccount = outlookAccount
 
