@@ -35,7 +35,7 @@ Partial Public Class CRecurringEmailPro
 	'*  Methods
 	'********************************************************************************
 
-	Private Sub Class_Terminate_Renamed()
+	Private Sub Class_Terminate()
 		' The timer is stopped before it is released so that no tick runs against cleared globals.
 		If m_timer IsNot Nothing Then
 			m_timer.StopTimer()

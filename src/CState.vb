@@ -320,7 +320,7 @@ PROC_ERR:
         Resume PROC_EXIT
     End Function
 
-    Private Sub Class_Terminate_Renamed()
+    Private Sub Class_Terminate()
         ' The COM object is released before the reference is cleared.
         CYSUtil.YSUtil_DestroyComObject(m_myOriginalMail)
         m_recipientsList = Nothing
