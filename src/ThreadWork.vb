@@ -251,13 +251,13 @@ ERH:
             WriteToLog("SendToOneRecipient", "Warning: Failed to cast RDOMail item")
         End If
 
-        WriteToLog("SendToOneRecipient", "Original InternetCodepage: " & CStr(CType(myMailCopy, Outlook.MailItem).InternetCodepage))
-        CType(myMailCopy, Outlook.MailItem).InternetCodepage = CInt(m_state.ItemInternetCodepage)
+        WriteToLog("SendToOneRecipient", "Original InternetCodepage: " & CStr(myMailCopy.InternetCodepage))
+        myMailCopy.InternetCodepage = CInt(m_state.ItemInternetCodepage)
 
-        WriteToLog("SendToOneRecipient", "myMailItem.MessageClass: " & CType(myMailCopy, Outlook.MailItem).MessageClass)
-        WriteToLog("SendToOneRecipient", "myMailItem.Subject: " & CType(myMailCopy, Outlook.MailItem).Subject)
+        WriteToLog("SendToOneRecipient", "myMailItem.MessageClass: " & myMailCopy.MessageClass)
+        WriteToLog("SendToOneRecipient", "myMailItem.Subject: " & myMailCopy.Subject)
 
-        If CType(myMailCopy, Outlook.MailItem).MessageClass = "IPM.Appointment" Then
+        If myMailCopy.MessageClass = "IPM.Appointment" Then
             lineNum = 6
             CObj(myMailCopy).SendAsICal = False
         End If
@@ -266,7 +266,7 @@ ERH:
         WriteToLog("SendToOneRecipient", "myRDOMailCopy.EmailFormat: " & m_state.emailFormat)
 
         If m_state.emailFormat = "HTML" Then
-            CType(myMailCopy, Outlook.MailItem).HTMLBody = m_state.myOriginalMail.HTMLBody
+            myMailCopy.HTMLBody = m_state.myOriginalMail.HTMLBody
         End If
 
         lineNum = 310
@@ -278,7 +278,7 @@ ERH:
             addressEntry = m_state.myRDOSession.GetAddressEntryFromID(m_state.ItemSenderEntryId)
             If addressEntry IsNot Nothing Then
                 lineNum = 314
-                CType(myMailCopy, Outlook.MailItem).Sender = addressEntry
+                myMailCopy.Sender = addressEntry
                 WriteToLog("SendToOneRecipient", "Sender Address Entry: " & CObj(addressEntry).SMTPAddress)
             Else
                 lineNum = 316
@@ -299,7 +299,7 @@ ERH:
             Dim smtpObject = GlobalShared.FetchAccount(m_state.ItemSenderEmailAddress)
 
             If smtpObject IsNot Nothing Then
-                CType(myMailCopy, Outlook.MailItem).SendUsingAccount = smtpObject
+                myMailCopy.SendUsingAccount = smtpObject
                 WriteToLog("SendToOneRecipient", "Setting sending account to " & smtpObject.DisplayName)
             End If
             smtpObject = Nothing
@@ -316,7 +316,7 @@ ERH:
             'Set the email address
             lineNum = 36
             Dim myRecipient As Outlook.Recipient
-            myRecipient = CType(myMailCopy, Outlook.MailItem).Recipients.Add(emailAddress)
+            myRecipient = myMailCopy.Recipients.Add(emailAddress)
 
             'Add BCC Address
             lineNum = 37
@@ -324,7 +324,7 @@ ERH:
             BCCAddress = m_state.ItemBCCAddress
             WriteToLog("SendToOneRecipient", "BCCAddress: " & BCCAddress)
             If BCCAddress <> "" Then
-                CType(myMailCopy, Outlook.MailItem).BCC = BCCAddress
+                myMailCopy.BCC = BCCAddress
             End If
 
             lineNum = 38
@@ -340,52 +340,52 @@ ERH:
 
             'replace field names with values for all Tokens
             lineNum = 42
-            Dim newItem = GlobalShared.MyReplace(CType(myMailCopy, Outlook.MailItem).Subject, nodes, True, Nothing)
+            Dim newItem = GlobalShared.MyReplace(myMailCopy.Subject, nodes, True, Nothing)
             ' An empty result from MyReplace leaves the subject unchanged.
             If newItem <> "" Then
-                CType(myMailCopy, Outlook.MailItem).Subject = newItem
+                myMailCopy.Subject = newItem
             End If
 
             'Replace the rest of the tokens
             lineNum = 44
             Dim newBody As String
             If m_state.emailFormat = "HTML" Then
-                newBody = GlobalShared.MyReplace(CType(myMailCopy, Outlook.MailItem).HTMLBody, nodes, False, myMailCopy)
+                newBody = GlobalShared.MyReplace(myMailCopy.HTMLBody, nodes, False, myMailCopy)
                 If newBody <> "" Then
-                    CType(myMailCopy, Outlook.MailItem).HTMLBody = newBody
+                    myMailCopy.HTMLBody = newBody
                     ' Save errors are ignored here. The body is set again after the save, so the
                     ' copy holds newBody whether or not the save worked.
                     On Error Resume Next
-                    CType(myMailCopy, Outlook.MailItem).Save()
+                    myMailCopy.Save()
                     Err.Clear()
 
                     On Error GoTo ERH
 
-                    CType(myMailCopy, Outlook.MailItem).HTMLBody = newBody
+                    myMailCopy.HTMLBody = newBody
                 End If
             ElseIf m_state.emailFormat = "RTF" Then
                 Dim tmpString As String
-                tmpString = System.Text.Encoding.GetEncoding(1252).GetString(CType(myMailCopy, Outlook.MailItem).RTFBody)
+                tmpString = System.Text.Encoding.GetEncoding(1252).GetString(myMailCopy.RTFBody)
                 newBody = GlobalShared.MyReplace(tmpString, nodes, False, myMailCopy)
                 If newBody <> "" Then
-                    CType(myMailCopy, Outlook.MailItem).RTFBody = System.Text.Encoding.GetEncoding(1252).GetBytes(newBody)
+                    myMailCopy.RTFBody = System.Text.Encoding.GetEncoding(1252).GetBytes(newBody)
                 End If
             ElseIf m_state.emailFormat = "TEXT" Then
-                newBody = GlobalShared.MyReplace(CType(myMailCopy, Outlook.MailItem).Body, nodes, True, myMailCopy)
+                newBody = GlobalShared.MyReplace(myMailCopy.Body, nodes, True, myMailCopy)
                 If newBody <> "" Then
-                    CType(myMailCopy, Outlook.MailItem).Body = newBody
-                    WriteToLog("SendToOneRecipient", "New Plain Text Body: " & vbCrLf & CType(myMailCopy, Outlook.MailItem).Body)
+                    myMailCopy.Body = newBody
+                    WriteToLog("SendToOneRecipient", "New Plain Text Body: " & vbCrLf & myMailCopy.Body)
                 End If
             End If
 
             lineNum = 46
             On Error Resume Next
-            CType(myMailCopy, Outlook.MailItem).Save()
+            myMailCopy.Save()
             Err.Clear()
 
             On Error GoTo ERH
-            WriteToLog("SendToOneRecipient", "Sending with SenderName: " & CType(myMailCopy, Outlook.MailItem).SenderName)
-            WriteToLog("SendToOneRecipient", "Sending with SenderEmailAddress: " & CType(myMailCopy, Outlook.MailItem).SenderEmailAddress)
+            WriteToLog("SendToOneRecipient", "Sending with SenderName: " & myMailCopy.SenderName)
+            WriteToLog("SendToOneRecipient", "Sending with SenderEmailAddress: " & myMailCopy.SenderEmailAddress)
 
             'Send the message
             Dim success As Boolean
