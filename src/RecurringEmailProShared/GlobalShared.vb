@@ -538,7 +538,7 @@ ErrorHandler:
             If Not myWorkBook Is Nothing Then
                 lastLine = 10
                 mySheet = myWorkBook.Worksheets(1)
-                mySheet.SaveAs(fileName, Excel.XlFileFormat.xlCSVWindows, CType(Reflection.Missing.Value, Object), CType(Reflection.Missing.Value, Object), CType(Reflection.Missing.Value, Object), CType(Reflection.Missing.Value, Object), CType(Reflection.Missing.Value, Object), CType(Reflection.Missing.Value, Object), CType(Reflection.Missing.Value, Object), CType(Reflection.Missing.Value, Object))
+                mySheet.SaveAs(fileName, Excel.XlFileFormat.xlCSVWindows, Reflection.Missing.Value, Reflection.Missing.Value, Reflection.Missing.Value, Reflection.Missing.Value, Reflection.Missing.Value, Reflection.Missing.Value, Reflection.Missing.Value, Reflection.Missing.Value)
                 mySheet = Nothing
                 lastLine = 26
                 myWorkBook.Close(False)
