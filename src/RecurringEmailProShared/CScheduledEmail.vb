@@ -509,7 +509,7 @@ ErrorHandler:
 
                 ' YPTemporarilyDisabled is True only around Display and the DoEvents after it. It
                 ' is set back to False before the question box appears.
-                SaveSetting(YSUtil_GetAppTitle(), YSUtil_GetAppTitle(), "YPTemporarilyDisabled", CStr(True))
+                SaveSetting(YSUtil_GetAppTitle(), YSUtil_GetAppTitle(), "YPTemporarilyDisabled", "True")
 
                 lastLineNumber = 22
 
@@ -517,7 +517,7 @@ ErrorHandler:
                 WriteToLog("SendEmail", "At user request, displaying email")
                 System.Windows.Forms.Application.DoEvents()
 
-                SaveSetting(YSUtil_GetAppTitle(), YSUtil_GetAppTitle(), "YPTemporarilyDisabled", CStr(False))
+                SaveSetting(YSUtil_GetAppTitle(), YSUtil_GetAppTitle(), "YPTemporarilyDisabled", "False")
                 System.Windows.Forms.Application.DoEvents()
                 lastLineNumber = 24
 
@@ -1221,7 +1221,7 @@ ErrorHandler:
             ' This registry setting defaults to 1, and any other value keeps duplicates. It is
             ' read as text and converted to Integer, so a non-numeric value raises and lands in
             ' the Catch.
-            Dim REMOVE_DUPLICATES As Integer = GetSetting(YSUtil_GetAppTitle(), "RecurringEmailPro", "RemoveDuplicateEmailAddressesWanted", CStr(1))
+            Dim REMOVE_DUPLICATES As Integer = GetSetting(YSUtil_GetAppTitle(), "RecurringEmailPro", "RemoveDuplicateEmailAddressesWanted", "1")
 
             counter = 0
 
@@ -1703,7 +1703,7 @@ ErrorHandler:
                 lastLineNumber = 6
                 ' The ShowResolveUI registry setting defaults to 1. Any nonzero value passes True
                 ' to Resolve, and 0 passes False.
-                useNameAsRecipient = GetSetting(YSUtil_GetAppTitle(), "RecurringEmailPro", "ShowResolveUI", CStr(1))
+                useNameAsRecipient = GetSetting(YSUtil_GetAppTitle(), "RecurringEmailPro", "ShowResolveUI", "1")
                 If useNameAsRecipient <> 0 Then
                     WriteToLog("GetRecipientXML", "Resolving this recipient")
                     recip.Resolve(True)
@@ -2131,10 +2131,10 @@ ErrorHandler:
 
                 SaveSetting(YSUtil_GetAppTitle(), "RecurringEmailPro", "SendState", "Sending")
 
-                SaveSetting(YSUtil_GetAppTitle(), "RecurringEmailPro", "RecipientIndex", CStr(0))
+                SaveSetting(YSUtil_GetAppTitle(), "RecurringEmailPro", "RecipientIndex", "0")
 
                 'Get the runItManually value from the registry
-                Dim localRun As Integer = GetSetting(YSUtil_GetAppTitle(), "RecurringEmailPro", "RunItManually", CStr(0))
+                Dim localRun As Integer = GetSetting(YSUtil_GetAppTitle(), "RecurringEmailPro", "RunItManually", "0")
 
                 If localRun <> 0 Then
                     MsgBox("Run it manually", MsgBoxStyle.OkOnly, "Schedule Recurring Email Pro")
