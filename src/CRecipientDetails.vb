@@ -223,7 +223,7 @@ ErrorHandler:
 
 ' Returns the result so far; contact fields may already be partly overwritten.
 ErrorHandler:
-        ElnetoShared.CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, 0, "RecurringEmailPro.CRecipients.FindContact")
+        ElnetoShared.CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, vbOKOnly, "RecurringEmailPro.CRecipients.FindContact")
         Return (FindContact)
     End Function
     '
@@ -304,7 +304,7 @@ ErrorHandler:
         Return (FindContactInFolder)
 
 ErrorHandler:
-        ElnetoShared.CYSUtil.YSUtil_MsgBox("Error occurred at line " + CStr(locateLine) + ".  Reason: " & Err.Description, 0, "RecurringEmailPro.FindContact")
+        ElnetoShared.CYSUtil.YSUtil_MsgBox("Error occurred at line " + CStr(locateLine) + ".  Reason: " & Err.Description, vbOKOnly, "RecurringEmailPro.FindContact")
         Return (FindContactInFolder)
     End Function
 
@@ -335,7 +335,7 @@ ErrorHandler:
         Return (GetRDOCurrentFolder)
 
 ErrorHandler:
-        ElnetoShared.CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, 0, "RecurringEmailPro.CRecipientsDetails.GetRDOCurrentFolder")
+        ElnetoShared.CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, vbOKOnly, "RecurringEmailPro.CRecipientsDetails.GetRDOCurrentFolder")
         Return (GetRDOCurrentFolder)
     End Function
 

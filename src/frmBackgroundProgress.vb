@@ -75,7 +75,7 @@ ErrorHandler:
 		End If
 		Exit Sub
 ErrorHandler: 
-		YSUtil_MsgBox("Error occurred at line " & lineNumber & ".  Reason: " & Err.Description, CStr(0), "RecurringEmailPro.cmdOK")
+		YSUtil_MsgBox("Error occurred at line " & lineNumber & ".  Reason: " & Err.Description, vbOKOnly, "RecurringEmailPro.cmdOK")
     End Sub
 
     Private Sub cmdPause_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdPause.Click
@@ -226,7 +226,7 @@ ErrorHandler:
 
         Exit Sub
 ErrorHandler:
-        YSUtil_MsgBox("Error occurred." & "  Reason: " & Err.Description, CStr(0), My.Application.Info.AssemblyName & ".Form_Load")
+        YSUtil_MsgBox("Error occurred." & "  Reason: " & Err.Description, vbOKOnly, My.Application.Info.AssemblyName & ".Form_Load")
     End Sub
 
 	Private Sub frmBackgroundProgress_FormClosing(ByVal eventSender As Object, ByVal eventArgs As FormClosingEventArgs) Handles MyBase.FormClosing

@@ -554,7 +554,7 @@ ErrorHandler:
             myExcel = Nothing
 
         Catch ex As Exception
-            CYSUtil.YSUtil_MsgBox("Error occurred.  LastLineNumber: " & CStr(lastLine) & ";  Reason: " & ex.Message, 0, "RecurringEmailPro.ConvertExcelToCSV")
+            CYSUtil.YSUtil_MsgBox("Error occurred.  LastLineNumber: " & CStr(lastLine) & ";  Reason: " & ex.Message, vbOKOnly, "RecurringEmailPro.ConvertExcelToCSV")
             If Not myExcel Is Nothing Then myExcel.Quit()
             CYSUtil.YSUtil_DestroyComObject(myExcel)
         End Try
@@ -722,7 +722,7 @@ ErrorHandler:
 
         Exit Function
 ErrorHandler:
-        CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, 0, "RecurringEmailPro.FetchAccount")
+        CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, vbOKOnly, "RecurringEmailPro.FetchAccount")
         FetchAccount = outlookAccount
 
     End Function
