@@ -38,7 +38,7 @@ Public Class CRecipientDetails
         ' set.
         On Error GoTo ErrorHandler
 
-        Dim outc As Redemption.RDOContactItem
+        Dim contactItem As Redemption.RDOContactItem
         Dim trueAddressEntry As RDOAddressEntry
         Dim EntryId As String
         Dim oRDOFolder As RDOFolder
@@ -76,10 +76,10 @@ Public Class CRecipientDetails
             m_name = DLMember.Name
         Else
             m_SMTPAddress = DLMember.SMTPAddress
-            outc = Nothing
+            contactItem = Nothing
         End If
 
-        outc = Nothing
+        contactItem = Nothing
 
         oRDOFolder = Nothing
 
@@ -105,7 +105,7 @@ ErrorHandler:
 
         Dim useThisMailAddress As Boolean
         Dim RawAddress As String
-        Dim outc As Redemption.RDOContactItem
+        Dim contactItem As Redemption.RDOContactItem
         Dim trueAddressEntry As Redemption.RDOAddressEntry
         Dim EntryId As String
         Dim oRDOFolder As RDOFolder
@@ -167,12 +167,12 @@ ErrorHandler:
             trueAddressEntry = Nothing
         Else
             m_SMTPAddress = RawAddress
-            outc = Nothing
+            contactItem = Nothing
         End If
 
         oRDOFolder = Nothing
 
-        outc = Nothing
+        contactItem = Nothing
 
         trueAddressEntry = Nothing
 
@@ -238,11 +238,11 @@ ErrorHandler:
     '
     Private Function FindContactInFolder(ByVal SMTPAddress As String, ByVal myRDOSession As Redemption.RDOSession, ByVal myRDOFolder As RDOFolder) As Boolean
         On Error GoTo ErrorHandler
-        Dim outi As Redemption.RDOItems
+        Dim folderItems As Redemption.RDOItems
         Dim SortField As String
         Dim AddField As String
         Dim Fields As String
-        Dim mt As Redemption.MAPITable
+        Dim mapiTable As Redemption.MAPITable
         Dim tables As Object
         Dim X As Integer
         Dim Count As Integer
@@ -259,7 +259,7 @@ ErrorHandler:
             ' Only folders whose default item type is contact are queried; any other folder
             ' returns False.
             If myRDOFolder.DefaultItemType() = Redemption.rdoItemType.olContactItem Then
-                outi = myRDOFolder.Items
+                folderItems = myRDOFolder.Items
                 locateLine = 6
 
                 WriteToLog("FindContact", "Looking for contact with email '" + SMTPAddress + "'")
@@ -270,10 +270,10 @@ ErrorHandler:
 
                 FindContactInFolder = False
 
-                mt = outi.MAPITable
+                mapiTable = folderItems.MAPITable
                 safeAddress = Replace(SMTPAddress, "'", "''")
                 ' A match in any of the three email slots counts.
-                tables = mt.ExecSQL("SELECT " + Fields + " FROM Folder " + "WHERE Email1Address = '" + safeAddress + "' OR Email2Address = '" + safeAddress + "' OR Email3Address = '" + safeAddress + "'")
+                tables = mapiTable.ExecSQL("SELECT " + Fields + " FROM Folder " + "WHERE Email1Address = '" + safeAddress + "' OR Email2Address = '" + safeAddress + "' OR Email3Address = '" + safeAddress + "'")
                 If tables.RecordCount > 0 Then
                     Count = tables.RecordCount
 
@@ -295,11 +295,11 @@ ErrorHandler:
                 End If
 
                 tables = Nothing
-                mt = Nothing
+                mapiTable = Nothing
             End If
         End If
 
-        outi = Nothing
+        folderItems = Nothing
 
         Return (FindContactInFolder)
 
@@ -316,22 +316,22 @@ ErrorHandler:
     Private Function GetRDOCurrentFolder(ByVal olApp As Microsoft.Office.Interop.Outlook.Application, ByVal myRDOSession As Redemption.RDOSession) As Redemption.RDOFolder
         On Error GoTo ErrorHandler
 
-        Dim outp As Microsoft.Office.Interop.Outlook.Explorer
-        Dim outf As Microsoft.Office.Interop.Outlook.MAPIFolder
+        Dim explorer As Microsoft.Office.Interop.Outlook.Explorer
+        Dim currentFolder As Microsoft.Office.Interop.Outlook.MAPIFolder
 
         ' A missing explorer fails here and goes to the error handler with a message box.
-        outp = olApp.ActiveExplorer()
-        outf = outp.CurrentFolder
+        explorer = olApp.ActiveExplorer()
+        currentFolder = explorer.CurrentFolder
         ' From here errors are ignored, so a failed lookup by EntryID alone falls through to the
         ' retry that also passes the StoreID.
         On Error Resume Next
-        GetRDOCurrentFolder = myRDOSession.GetFolderFromID(outf.EntryID)
+        GetRDOCurrentFolder = myRDOSession.GetFolderFromID(currentFolder.EntryID)
         If GetRDOCurrentFolder Is Nothing Then
-            GetRDOCurrentFolder = myRDOSession.GetFolderFromID(outf.EntryID, outf.StoreID)
+            GetRDOCurrentFolder = myRDOSession.GetFolderFromID(currentFolder.EntryID, currentFolder.StoreID)
         End If
 
-        outf = Nothing
-        outp = Nothing
+        currentFolder = Nothing
+        explorer = Nothing
         Return (GetRDOCurrentFolder)
 
 ErrorHandler:
