@@ -232,10 +232,10 @@ PROC_ERR:
 
             If Not recipientsNodeList Is Nothing Then
                 If recipientsNodeList.Count <> 0 Then
-                    Dim elemList0 As Xml.XmlNodeList = xmlDoc.SelectNodes("/Campaign/Recipients")
+                    Dim recipientsElements As Xml.XmlNodeList = xmlDoc.SelectNodes("/Campaign/Recipients")
                     ' If Campaign exists but has no Recipients element, Item(0) is Nothing and the
                     ' next line raises an error.
-                    recipientsNode = elemList0.Item(0)
+                    recipientsNode = recipientsElements.Item(0)
 
                     WriteToLog("ShowFirstMessage", "RecipientNode Name: " & recipientsNode.Name)
 
@@ -243,14 +243,14 @@ PROC_ERR:
                 End If
             End If
 
-            Dim elemList1 As Xml.XmlNodeList = xmlDoc.SelectNodes("/Campaign/BCCAddress")
+            Dim bccAddressElements As Xml.XmlNodeList = xmlDoc.SelectNodes("/Campaign/BCCAddress")
             ' BCCAddress and SendUsingAccount must both exist, or Load fails here. Only the first
             ' match of each is used.
-            m_itemBCCAddress = elemList1.Item(0).InnerText
+            m_itemBCCAddress = bccAddressElements.Item(0).InnerText
 
-            Dim elemList2 As Xml.XmlNodeList = xmlDoc.SelectNodes("/Campaign/SendUsingAccount")
+            Dim sendUsingAccountElements As Xml.XmlNodeList = xmlDoc.SelectNodes("/Campaign/SendUsingAccount")
             ' The sending account is kept as the sender e-mail address.
-            m_itemSenderEmailAddress = elemList2.Item(0).InnerText
+            m_itemSenderEmailAddress = sendUsingAccountElements.Item(0).InnerText
 
             recipientsNodeList = Nothing
         Else
