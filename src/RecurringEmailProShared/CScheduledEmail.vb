@@ -2169,7 +2169,7 @@ ErrorHandler:
 
         Dim recipientAddress As String
         Dim NewRecipients As Object
-        Dim NewRecipients2 As Object
+        Dim NewRecipient As Object
         Dim X As Integer
 
         recipientAddress = BCCAddress
@@ -2198,12 +2198,12 @@ ErrorHandler:
                 lastLineNumber = 8
                 checkName = Mid$(recipientAddress, X, InfoPosition - X)
                 X = InfoPosition + 1
-                NewRecipients2 = NewRecipients.Add(checkName)
+                NewRecipient = NewRecipients.Add(checkName)
 
                 lastLineNumber = 10
-                NewRecipients2.Type = Outlook.OlMailRecipientType.olBCC
+                NewRecipient.Type = Outlook.OlMailRecipientType.olBCC
                 lastLineNumber = 12
-                returnValue = NewRecipients2.Resolve       'gets set to true if the recipient is resolved successfully
+                returnValue = NewRecipient.Resolve       'gets set to true if the recipient is resolved successfully
                 If returnValue Then
                     WriteToLog("BCCIt", "Successfully added " & checkName & " as a recipient")
                 Else
@@ -2222,15 +2222,15 @@ ErrorHandler:
             End If
 
             ' X = 1 means the text had no ";"; either way, checkName now holds the last address.
-            NewRecipients2 = NewRecipients.Add(checkName)
+            NewRecipient = NewRecipients.Add(checkName)
 
-            If NewRecipients2 Is Nothing Then
+            If NewRecipient Is Nothing Then
                 WriteToLog("BCCIt", "Error occurred.  Failed to create recipient with address '" & checkName & "'")
             Else
                 lastLineNumber = 16
-                NewRecipients2.Type = Outlook.OlMailRecipientType.olBCC
+                NewRecipient.Type = Outlook.OlMailRecipientType.olBCC
                 lastLineNumber = 18
-                returnValue = NewRecipients2.Resolve
+                returnValue = NewRecipient.Resolve
                 If returnValue Then
                     WriteToLog("BCCIt", "Successfully added " & checkName & " as a recipient")
                     olMailItem.Save()
@@ -2243,7 +2243,7 @@ ErrorHandler:
 
             lastLineNumber = 24
 
-            NewRecipients2 = Nothing
+            NewRecipient = Nothing
             NewRecipients = Nothing
         End If
 
