@@ -625,12 +625,11 @@ Catch_Exception:
 		If m_currentlyAsking = False Then
 			m_currentlyAsking = True
 			Dim aResponse As Integer
-			Dim shouldSendDate As Date = theShouldSendDate
 			' Subjects longer than 50 characters are cut to 50 characters plus "...".
 			If Len(scheduledEmail.Name) > 50 Then
-				aQuestion = "Scheduled Send Date: " & shouldSendDate.ToString & vbCrLf & "Subject: " & scheduledEmail.Name.Substring(0, 50) & "..." & vbCrLf & vbCrLf & "Note: The send time for this email has passed.  Do you still want to send it?"
+				aQuestion = "Scheduled Send Date: " & theShouldSendDate.ToString & vbCrLf & "Subject: " & scheduledEmail.Name.Substring(0, 50) & "..." & vbCrLf & vbCrLf & "Note: The send time for this email has passed.  Do you still want to send it?"
 			Else
-				aQuestion = "Scheduled Send Date: " & shouldSendDate.ToString & vbCrLf & "Subject: " & scheduledEmail.Name & vbCrLf & vbCrLf & "Note: The send time for this email has passed.  Do you still want to send it?"
+				aQuestion = "Scheduled Send Date: " & theShouldSendDate.ToString & vbCrLf & "Subject: " & scheduledEmail.Name & vbCrLf & vbCrLf & "Note: The send time for this email has passed.  Do you still want to send it?"
 			End If
 			If m_applyToAll = True Then
 				aResponse = m_applyToAllResponse
